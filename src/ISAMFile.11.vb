@@ -158,7 +158,6 @@ Partial Public Class ISAMFile
         Return ""
     End Function
 
-    Private Const _decimalLen As Int32 = 16
     ''' <summary>
     ''' Case-insensitive, and the length must be even because StrToHex takes two characters per
     ''' byte. "0a1F" passes.

@@ -408,26 +408,7 @@ Partial Public Class ISAMFile
     '   DataEntry Form
     '================================================
     Partial Private Class FormData
-        Private _isamfile As ISAMFile
-        Private _font As Font
-        Private _icon As Icon
-        Private _datavalue As DataRow
-        Private _mode As String
-        WithEvents frmData1 As Form
         WithEvents frmMore As Form
-
-        '================================================
-        '   DataEntry Form Variables
-        '================================================
-        Private fldD() As Object                    ' Field Objects
-        Private btnMore() As Button                 ' 'More' Button array
-        Private btnMoreWrk As Button
-        Private lblD() As Label                     ' Label Objects
-        Private lblMsg As Label                     ' Message Label
-
-        Private WithEvents btnAccept As Button      ' Write Record
-        Private WithEvents btnDelete As Button      ' Delete Record
-        Private WithEvents btnHelp As Button        ' Help button
 
         ''' <summary>
         ''' Stores the inputs, builds one control per data column, copies the row into the controls,

@@ -1,7 +1,6 @@
 Partial Public Class ISAMFile
 
     Partial Private Class FormList
-        Private Property LV1 As System.Windows.Forms.ListView
 
         Private Sub DeleteRecs()
             ' The dialog is a plain class that builds its Form in code, so its list and title

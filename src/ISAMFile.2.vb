@@ -14,8 +14,6 @@ Partial Public Class ISAMFile
 
     ' next few declarations are related to keeping track of the last key retrieved from the file.
 
-    ' Define max value for a FltRBA
-    Private Const _maxLineNum As Int64 = Int64.MaxValue - 1
 
 #End Region
 
@@ -936,15 +934,15 @@ Done:
                             ' uses 1.
                             key = New ISAMKey(Me, ColIdx, keyBuff, _maxLineNum)
 
-                            ' A Relation other than LT_EQ or GT_EQ matches no case. The call still
+                            ' A Relation other than LT or GT matches no case. The call still
                             ' reports OK, with the cursor at BOF.
                             Select Case Relation
-                                Case ISAMPosRel.LT_EQ
+                                Case ISAMPosRel.LT
                                     logNode = Nothing
                                     FindNodeLT(key, _root(ColIdx), logNode)
                                     SetLastKey(logNode, "B", -1)
 
-                                Case ISAMPosRel.GT_EQ
+                                Case ISAMPosRel.GT
                                     logNode = Nothing
                                     FindNodeGT(key, _root(ColIdx), logNode)
                                     SetLastKey(logNode, "E", -1)

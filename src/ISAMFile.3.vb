@@ -6,8 +6,6 @@ Partial Public Class ISAMFile
 
 #Region "declarations"
 
-    Private Const _rrnEOF As Int64 = &H7FFFFFFFFFFFFFFF ' maximum value of an 8 byte signed integer.
-
 #Region "Type Name Constants"
 #End Region
 
@@ -134,7 +132,7 @@ Partial Public Class ISAMFile
 
             ' The red-black rules require a black root, whatever the rest of the tree looks
             ' like.
-            If _root(X).Color <> ISAMNode.eNColor.nBlack Then
+            If _root(X).Color <> _black Then
                 AddRtnStr("Root is not black.")
                 If StopOnErr Then GoTo Done
             End If
@@ -803,6 +801,24 @@ ReplaceKey:
         Next
 
         Return Msg
+    End Function
+
+    Private Function FlushBuff(ByVal IndexNum As Int32) As String
+        ' writes every active buffer of the index that holds changes back to disk.
+
+        Dim X As Int32
+
+        Try
+            For X = LBound(_NodeBuff, 2) To UBound(_NodeBuff, 2)
+                If _NodeBuff(IndexNum, X).Active AndAlso _NodeBuff(IndexNum, X).Update Then
+                    WriteNode(_NodeBuff(IndexNum, X), IndexNum)
+                End If
+            Next
+        Catch ex As Exception
+            Return "Index " & IndexDesc(IndexNum).Name & ", Error flushing node buffers: " & ex.Message
+        End Try
+
+        Return ""
     End Function
 
     Private Sub ResetHdr()

@@ -183,7 +183,7 @@ ErrorOut:
                 Case Else
                     Return "Column " & DataColDesc(i).ColumnName & ", Data Type " & DataColDesc(i).DataTypeName & " not supported."
             End Select
-            If ISAMEdition = ISAMFile.QUAVABEXEdition.Std Then
+            If ISAMEdition = QUAVABEXEdition.Std Then
                 s = DataColDesc(i).DataTypeName
                 Select Case s
                     Case tnShort, tnInt16, tnInteger, tnInt32, tnLong, tnInt64, tnString, tnDecimal

@@ -23,18 +23,18 @@ Partial Public Class ISAMFile
     Dim iShare As IO.FileShare
 
     Select Case _fileAccess
-      Case ISAMAccess.ReadOnly
+      Case ISAMAccess.Read
         iAccess = IO.FileAccess.Read
       Case ISAMAccess.ReadWrite
         iAccess = IO.FileAccess.ReadWrite
     End Select
 
     Select Case _fileShare
-      Case ISAMShare.Exclusive
+      Case ISAMShare.None
         iShare = IO.FileShare.None
-      Case ISAMShare.ShareRead
+      Case ISAMShare.Read
         iShare = IO.FileShare.Read
-      Case ISAMShare.ShareReadWrite
+      Case ISAMShare.ReadWrite
         iShare = IO.FileShare.ReadWrite
     End Select
 
@@ -64,7 +64,7 @@ Partial Public Class ISAMFile
       Catch ex As System.IO.IOException When Err.LastDllError = &H20
         ' 32 - Another process has exclusive access to this file
         If Date.Now > WaitStop Then
-          _status.ErrNum = ISAMErr.ISE_LOCKED
+          _status.ErrNum = ISAMErrNum.ResourceLocked
           _status.ResourceLocked = True
           _status.ErrStr = ex.Message
           Return _status.ErrStr
@@ -72,7 +72,7 @@ Partial Public Class ISAMFile
           System.Threading.Thread.Sleep(_LockWaitInt)
         End If
       Catch ex As Exception
-        _status.ErrNum = ISAMErr.ISE_MISC
+        _status.ErrNum = ISAMErrNum.MiscErr
         _status.MiscErr = True
         _status.ErrStr = ex.Message
         Return _status.ErrStr
@@ -89,7 +89,7 @@ Partial Public Class ISAMFile
       ' shared but not be able to lock the hdr - either we can get both or
       ' we cant get both (which is trapped above)
       sMsg = ex.Message
-      _status.ErrNum = ISAMErr.ISE_MISC
+      _status.ErrNum = ISAMErrNum.MiscErr
       _status.MiscErr = True
       _status.ErrStr = sMsg
       bError = True
@@ -97,7 +97,7 @@ Partial Public Class ISAMFile
     If Not bError AndAlso Not _hdrLocked Then
       ' Coverage Exception - Cannot get here - see above
       sMsg = "Unable to lock Hdr"
-      _status.ErrNum = ISAMErr.ISE_MISC
+      _status.ErrNum = ISAMErrNum.MiscErr
       _status.MiscErr = True
       _status.ErrStr = sMsg
       bError = True
@@ -112,7 +112,7 @@ Partial Public Class ISAMFile
         ' Ordinal text comparison of two 8 digit strings.
         If _dtaRelease < _prevRelease AndAlso Not bError Then
           sMsg = "File creation release (" & _dtaRelease & ") is older than the oldest supported release (" & _prevRelease & "). Run the Reorg command or use a older version of the software."
-          _status.ErrNum = ISAMErr.ISE_MISC
+          _status.ErrNum = ISAMErrNum.MiscErr
           _status.MiscErr = True
           _status.ErrStr = sMsg
           bError = True
@@ -149,7 +149,7 @@ Partial Public Class ISAMFile
       If iLen <> 8 Then
         ' Coverage Exception - This error is very difficult to duplicate
         sStr = "Error retrieving Data Version: File too short."
-        _status.ErrNum = ISAMErr.ISE_MISC
+        _status.ErrNum = ISAMErrNum.MiscErr
         _status.MiscErr = True
         _status.ErrStr = sStr
         Exit Try
@@ -159,7 +159,7 @@ Partial Public Class ISAMFile
       If _dtaRelease = "" Then
         ' Coverage Exception - This error is very difficult to duplicate
         sStr = "Error retrieving Data Version: Data Version is Blank."
-        _status.ErrNum = ISAMErr.ISE_MISC
+        _status.ErrNum = ISAMErrNum.MiscErr
         _status.MiscErr = True
         _status.ErrStr = sStr
         Exit Try
@@ -167,7 +167,7 @@ Partial Public Class ISAMFile
       If _dtaRelease.Length <> 8 Then
         ' Coverage Exception - This error is very difficult to duplicate
         sStr = "Error retrieving Data Version: Data Version is too short:" & _dtaRelease
-        _status.ErrNum = ISAMErr.ISE_MISC
+        _status.ErrNum = ISAMErrNum.MiscErr
         _status.MiscErr = True
         _status.ErrStr = sStr
         Exit Try
@@ -178,7 +178,7 @@ Partial Public Class ISAMFile
       If sStr <> "" Then
         ' Coverage Exception - Cannot get this error
         sStr = "Error retrieving Data Version: Data Version not digits:" & _dtaRelease
-        _status.ErrNum = ISAMErr.ISE_MISC
+        _status.ErrNum = ISAMErrNum.MiscErr
         _status.MiscErr = True
         _status.ErrStr = sStr
         Exit Try
@@ -186,7 +186,7 @@ Partial Public Class ISAMFile
     Catch ex As Exception
       ' Coverage Exception - Cannot get this error
       sStr = "Error retrieving Data Version: " & ex.Message
-      _status.ErrNum = ISAMErr.ISE_MISC
+      _status.ErrNum = ISAMErrNum.MiscErr
       _status.MiscErr = True
       _status.ErrStr = sStr
     End Try
@@ -232,6 +232,57 @@ Partial Public Class ISAMFile
     Next X
 
     Return PageOutSlot(IndexNum)
+  End Function
+
+  ''' <summary>
+  ''' Frees the least recently used slot of this index (the oldest LastActTime), writing it to
+  ''' disk first when it holds changes, and returns its number.
+  ''' </summary>
+  Private Function PageOutSlot(ByVal IndexNum As Integer) As Integer
+    Dim X As Integer
+    Dim Oldest As Integer = LBound(_NodeBuff, 2)
+
+    For X = LBound(_NodeBuff, 2) To UBound(_NodeBuff, 2)
+      If _NodeBuff(IndexNum, X).LastActTime < _NodeBuff(IndexNum, Oldest).LastActTime Then Oldest = X
+    Next X
+
+    If _NodeBuff(IndexNum, Oldest).Update Then WriteNode(_NodeBuff(IndexNum, Oldest), IndexNum)
+    _NodeBuff(IndexNum, Oldest).Active = False
+    Return Oldest
+  End Function
+
+  ''' <summary>
+  ''' Builds a new red node with no children in a free slot, gives it a place on disk and points
+  ''' the data record's header at it. Parent is Nothing for a new root.
+  ''' </summary>
+  Private Function CreateNode(ByVal IndexNum As Integer, ByVal KeyBuff() As Byte, ByVal KeyLineNum As Long, _
+                              ByVal DataRBA As Long, ByVal Parent As ISAMNode) As ISAMNode
+    Dim X As Integer
+    Dim DHdr As DataHdrRec
+
+    X = FindAvailSlot(IndexNum)
+    _NodeBuff(IndexNum, X) = New NodeBuffRec
+    With _NodeBuff(IndexNum, X)
+      .Active = True
+      .KeyBuff = KeyBuff
+      .KeyLineNum = KeyLineNum
+      .DataRBA = DataRBA
+      .KeyRBA = -1            ' below 1, so WriteNode takes a place from GetDskNodeFromAvail
+      .Color = _red
+      .LeftRBA = -1
+      .RightRBA = -1
+      .ParentRBA = -1
+      If Parent IsNot Nothing Then .ParentRBA = Parent.RBA
+      .LastActTime = Date.Now
+    End With
+    WriteNode(_NodeBuff(IndexNum, X), IndexNum)
+
+    ' Delete and ChangeNodeKey find the node through the data record's header.
+    DHdr = ReadDataHdr(DataRBA)
+    DHdr.NodeRBA(IndexNum) = _NodeBuff(IndexNum, X).KeyRBA
+    WriteDataHdr(DataRBA, DHdr)
+
+    Return New ISAMNode(Me, IndexNum, X)
   End Function
 
   ''' <summary>

@@ -6,17 +6,6 @@ Partial Public Class ISAMFile
     'Index Param
     'File Param
 
-    ''' <summary>
-    ''' _lastRRN holds this value when the sequential position is past the last record. GetNPSeq
-    ''' treats -1 as "position not set" and -2 as "before the first record".
-    ''' </summary>
-    Private Const _rrnEOF As Long = &H7FFFFFFFFFFFFFFF   'Max Integer
-    ''' <summary>
-    ''' FindNodeHighLow uses this as the search key's line number, so FindNodeLT returns the last
-    ''' stored entry whose key buffer is equal. It has to stay below _rrnEOF.
-    ''' </summary>
-    Private Const _maxLineNum As Long = &H7FFFFFFFFFFFFFFE 'Should be 1 less that RRN EOF
-
     'Index Param
 #End Region
 #Region " Public.sh Parameters "
@@ -231,7 +220,7 @@ Partial Public Class ISAMFile
     Private Function CrtSentNode(ByVal inParent As Object) As ISAMNode
         Dim pSnode As New ISAMNode
         pSnode.Parent = inParent
-        pSnode.Color = NodeColor.Black
+        pSnode.Color = _black
         pSnode.Sentinial = True
 
         Return pSnode
@@ -243,11 +232,11 @@ Partial Public Class ISAMFile
     Private Sub SetFLNPStat(ByVal inNP As String)
         Select Case inNP
             Case "N", "P", "F", "L"
-                _status.ErrNum = ISAM_Error.ErrEOF
+                _status.ErrNum = ISAMErrNum.EOF
                 _status.EOF = True
                 _status.ErrStr = "Begin/End of File detected."
             Case "R"
-                _status.ErrNum = ISAM_Error.ErrNotFound
+                _status.ErrNum = ISAMErrNum.NotFound
                 _status.NotFound = True
                 _status.ErrStr = "Record not found."
         End Select
@@ -454,7 +443,7 @@ Partial Public Class ISAMFile
         InitStatus(False)
 
         If _isOpen = False Then
-            _status.ErrNum = ISAM_Error.ErrIO
+            _status.ErrNum = ISAMErrNum.MiscErr
             _status.MiscErr = True
             _status.ErrStr = "ISAMFile is not open"
             Exit Sub
@@ -462,7 +451,7 @@ Partial Public Class ISAMFile
 
         If _OindexNum < 0 Then
             retVal = "File does not contain an Index."
-            _status.ErrNum = ISAM_Error.ErrIO
+            _status.ErrNum = ISAMErrNum.MiscErr
             _status.MiscErr = True
             _status.ErrStr = retVal
             Exit Sub
@@ -471,7 +460,7 @@ Partial Public Class ISAMFile
         'Test that KeyCols of Datarow are set and valid
         retVal = CheckDataRow(DataValue)
         If retVal <> "" Then
-            _status.ErrNum = ISAM_Error.ErrIO
+            _status.ErrNum = ISAMErrNum.MiscErr
             _status.MiscErr = True
             _status.ErrStr = retVal
             Exit Sub
@@ -480,7 +469,7 @@ Partial Public Class ISAMFile
         ' SetRecLock may rewrite Open to Yes or No. Every later branch sees the resolved value.
         retVal = SetRecLock(RecLock)
         If retVal <> "" Then
-            _status.ErrNum = ISAM_Error.ErrIO
+            _status.ErrNum = ISAMErrNum.MiscErr
             _status.MiscErr = True
             _status.ErrStr = retVal
             Exit Sub
@@ -497,7 +486,7 @@ Partial Public Class ISAMFile
             'Lock FileHdr
             retVal = GetLockHdr()
             If retVal <> "" Then
-                _status.ErrNum = ISAM_Error.ErrIO
+                _status.ErrNum = ISAMErrNum.MiscErr
                 _status.MiscErr = True
                 _status.ErrStr = retVal
                 GoTo Exit_Function
@@ -524,7 +513,7 @@ Partial Public Class ISAMFile
                                     GoTo Exit_Function
                                 Case "N"
                                     'Postion is not set
-                                    _status.ErrNum = ISAM_Error.ErrPosLost
+                                    _status.ErrNum = ISAMErrNum.PosLost
                                     _status.PosNotSet = True
                                     _status.ErrStr = "Position in file not set."
                                     GoTo Exit_Function
@@ -536,7 +525,7 @@ Partial Public Class ISAMFile
                                 tKey = SeqToKey(inNP, tRRN, IndexNum)
                                 If tKey Is Nothing Then
                                     'Position is lost
-                                    _status.ErrNum = ISAM_Error.ErrPosLost
+                                    _status.ErrNum = ISAMErrNum.PosLost
                                     _status.PosLost = True
                                     _status.ErrStr = "Position has been lost."
                                     tEOF = True
@@ -557,7 +546,7 @@ Partial Public Class ISAMFile
                                     GoTo Exit_Function
                                 Case "N"
                                     'Postion is not set
-                                    _status.ErrNum = ISAM_Error.ErrPosLost
+                                    _status.ErrNum = ISAMErrNum.PosLost
                                     _status.PosNotSet = True
                                     _status.ErrStr = "Position in file not set."
                                     GoTo Exit_Function
@@ -569,7 +558,7 @@ Partial Public Class ISAMFile
                                 tKey = SeqToKey(inNP, tRRN, IndexNum)
                                 If tKey Is Nothing Then
                                     'Position is lost
-                                    _status.ErrNum = ISAM_Error.ErrPosLost
+                                    _status.ErrNum = ISAMErrNum.PosLost
                                     _status.PosLost = True
                                     _status.ErrStr = "Position has been deleted."
                                     tEOF = True
@@ -597,7 +586,7 @@ Partial Public Class ISAMFile
 
             Catch ex As Exception
                 retVal = ex.Message
-                _status.ErrNum = ISAM_Error.ErrIO
+                _status.ErrNum = ISAMErrNum.MiscErr
                 _status.MiscErr = True
                 _status.ErrStr = retVal
                 GoTo Exit_Function
@@ -621,7 +610,7 @@ Partial Public Class ISAMFile
                     rtnBool = LockDataRec(tCurNode.DataRBA)
                 Catch ex As Exception
                     retVal = "Data lock error: " & ex.Message
-                    _status.ErrNum = ISAM_Error.ErrIO
+                    _status.ErrNum = ISAMErrNum.MiscErr
                     _status.MiscErr = True
                     _status.ErrStr = retVal
                     GoTo Exit_Function
@@ -634,7 +623,7 @@ Partial Public Class ISAMFile
                     ' check if lock has expired
                     If Date.Now > _DataLockExpTime Then
                         tCurNode = Nothing
-                        _status.ErrNum = ISAM_Error.ErrRecLocked
+                        _status.ErrNum = ISAMErrNum.ResourceLocked
                         _status.ResourceLocked = True
                         _status.ErrStr = "Cannot lock data record."
                         GoTo Exit_Function
@@ -652,7 +641,7 @@ Partial Public Class ISAMFile
         If _hdrLocked = False Then
             retVal = GetLockHdr()
             If retVal <> "" Then
-                _status.ErrNum = ISAM_Error.ErrIO
+                _status.ErrNum = ISAMErrNum.MiscErr
                 _status.MiscErr = True
                 _status.ErrStr = retVal
                 GoTo Exit_Function
@@ -667,7 +656,7 @@ Partial Public Class ISAMFile
             End If
         Catch ex As Exception
             retVal = ex.Message
-            _status.ErrNum = ISAM_Error.ErrIO
+            _status.ErrNum = ISAMErrNum.MiscErr
             _status.MiscErr = True
             _status.ErrStr = retVal
             GoTo Exit_Function
@@ -702,7 +691,7 @@ Exit_Function:
         InitStatus(False)
 
         If _isOpen = False Then
-            _status.ErrNum = ISAM_Error.ErrIO
+            _status.ErrNum = ISAMErrNum.MiscErr
             _status.MiscErr = True
             _status.ErrStr = "ISAMFile is not open"
             Exit Sub
@@ -711,7 +700,7 @@ Exit_Function:
         'Test that KeyCols of Datarow are set and valid
         retVal = CheckDataRow(DataValue)
         If retVal <> "" Then
-            _status.ErrNum = ISAM_Error.ErrIO
+            _status.ErrNum = ISAMErrNum.MiscErr
             _status.MiscErr = True
             _status.ErrStr = retVal
             Exit Sub
@@ -719,7 +708,7 @@ Exit_Function:
 
         retVal = SetRecLock(RecLock)
         If retVal <> "" Then
-            _status.ErrNum = ISAM_Error.ErrIO
+            _status.ErrNum = ISAMErrNum.MiscErr
             _status.MiscErr = True
             _status.ErrStr = retVal
             Exit Sub
@@ -732,7 +721,7 @@ Exit_Function:
             ' Lock HDr Record
             retVal = GetLockHdr()
             If retVal <> "" Then
-                _status.ErrNum = ISAM_Error.ErrIO
+                _status.ErrNum = ISAMErrNum.MiscErr
                 _status.MiscErr = True
                 _status.ErrStr = retVal
                 GoTo Exit_Function
@@ -741,7 +730,7 @@ Exit_Function:
                 'Check for Begining of File
                 If _HdrDyn.FData = -1 Then
                     'Empty File
-                    _status.ErrNum = ISAM_Error.ErrEOF
+                    _status.ErrNum = ISAMErrNum.EOF
                     _status.EOF = True
                     _status.ErrStr = "Begin/End of File detected."
                     ResetCur("B")
@@ -756,7 +745,7 @@ Exit_Function:
                     'At EOF  
                     If inNP = "N" Then
                         '   At end and Requested Next
-                        _status.ErrNum = ISAM_Error.ErrEOF
+                        _status.ErrNum = ISAMErrNum.EOF
                         _status.EOF = True
                         _status.ErrStr = "Begin/End of File detected."
                         ResetCur("E")
@@ -769,7 +758,7 @@ Exit_Function:
                 ElseIf tOnRec = -2 Then     'Begining of File
                     If inNP = "P" Then
                         '   At begining  and Requested previous
-                        _status.ErrNum = ISAM_Error.ErrEOF
+                        _status.ErrNum = ISAMErrNum.EOF
                         _status.EOF = True
                         _status.ErrStr = "Begin/End of File detected."
                         ResetCur("B")
@@ -781,7 +770,7 @@ Exit_Function:
                     End If
                 ElseIf tOnRec = -1 Then     'Not Set
                     ResetCur("N")
-                    _status.ErrNum = ISAM_Error.ErrPosLost
+                    _status.ErrNum = ISAMErrNum.PosLost
                     _status.PosNotSet = True
                     _status.ErrStr = "Position has not been set."
                     GoTo Exit_Function
@@ -797,7 +786,7 @@ Exit_Function:
                             If inNP = "N" Then
                                 tOnRec += 1
                                 If tOnRec > _HdrDyn.LastRRN Then
-                                    _status.ErrNum = ISAM_Error.ErrEOF
+                                    _status.ErrNum = ISAMErrNum.EOF
                                     _status.EOF = True
                                     _status.ErrStr = "Begin/End of File detected."
                                     ResetCur("E")
@@ -806,7 +795,7 @@ Exit_Function:
                             Else
                                 tOnRec -= 1
                                 If tOnRec < 1 Then
-                                    _status.ErrNum = ISAM_Error.ErrEOF
+                                    _status.ErrNum = ISAMErrNum.EOF
                                     _status.EOF = True
                                     _status.ErrStr = "Begin/End of File detected."
                                     ResetCur("B")
@@ -822,7 +811,7 @@ Exit_Function:
                             tRBA = DHdr.NextRBA
                             If tRBA = -1 Then
                                 ResetCur("E")
-                                _status.ErrNum = ISAM_Error.ErrEOF
+                                _status.ErrNum = ISAMErrNum.EOF
                                 _status.EOF = True
                                 _status.ErrStr = "Begin/End of File detected."
                                 GoTo Exit_Function
@@ -832,7 +821,7 @@ Exit_Function:
                             tRBA = DHdr.PrevRBA
                             If tRBA = -1 Then
                                 ResetCur("B")
-                                _status.ErrNum = ISAM_Error.ErrEOF
+                                _status.ErrNum = ISAMErrNum.EOF
                                 _status.EOF = True
                                 _status.ErrStr = "Begin/End of File detected."
                                 GoTo Exit_Function
@@ -844,7 +833,7 @@ Exit_Function:
                 End If
             Catch ex As Exception
                 retVal = ex.Message
-                _status.ErrNum = ISAM_Error.ErrIO
+                _status.ErrNum = ISAMErrNum.MiscErr
                 _status.MiscErr = True
                 _status.ErrStr = retVal
                 GoTo Exit_Function
@@ -859,7 +848,7 @@ Exit_Function:
                     rtnBool = LockDataRec(tRBA)
                 Catch ex As Exception
                     retVal = "Data lock error: " & ex.Message
-                    _status.ErrNum = ISAM_Error.ErrIO
+                    _status.ErrNum = ISAMErrNum.MiscErr
                     _status.MiscErr = True
                     _status.ErrStr = retVal
                     GoTo Exit_Function
@@ -871,7 +860,7 @@ Exit_Function:
                     'Someone else has it locked, so we need to
                     'check if lock has expired
                     If DateTime.Now > _DataLockExpTime Then
-                        _status.ErrNum = ISAM_Error.ErrRecLocked
+                        _status.ErrNum = ISAMErrNum.ResourceLocked
                         _status.ResourceLocked = True
                         _status.ErrStr = "Cannot lock data record."
                         GoTo Exit_Function
@@ -887,7 +876,7 @@ Exit_Function:
         If _hdrLocked = False Then
             retVal = GetLockHdr()
             If retVal <> "" Then
-                _status.ErrNum = ISAM_Error.ErrIO
+                _status.ErrNum = ISAMErrNum.MiscErr
                 _status.MiscErr = True
                 _status.ErrStr = retVal
                 GoTo Exit_Function
@@ -902,7 +891,7 @@ Exit_Function:
             _lastRRN = tOnRec
         Catch ex As Exception
             retVal = ex.Message
-            _status.ErrNum = ISAM_Error.ErrIO
+            _status.ErrNum = ISAMErrNum.MiscErr
             _status.MiscErr = True
             _status.ErrStr = retVal
             GoTo Exit_Function

@@ -295,9 +295,9 @@ UnlockExit:
 
     Private Function GetEditionName(ByVal Edn As QUAVABEXEdition) As String
         Select Case Edn
-            Case QUAVABEXEdition.Professional
+            Case QUAVABEXEdition.Pro
                 Return "Professional"
-            Case QUAVABEXEdition.Standard
+            Case QUAVABEXEdition.Std
                 Return "Standard"
             Case Else
                 Return ""

@@ -21,10 +21,19 @@ Partial Public Class ISAMFile
 
 #Region " Buffer Put/Get Methods "
 
-   Private Overloads Shared Sub GetVal(ByVal inBuff() As Byte, ByRef inPos As Integer, ByRef outVal As Date)
+   Private Shared Sub GetVal(ByVal inBuff() As Byte, ByRef inPos As Integer, ByRef outVal As Date)
       Dim tl As Long
       GetVal(inBuff, inPos, tl)
       outVal = Date.FromBinary(tl)
+   End Sub
+
+   Private Shared Sub GetVal(ByVal inBuff() As Byte, ByRef inPos As Integer, ByRef outVal As Decimal)
+      ' Reads back the 16 bytes that PutVal(Decimal) writes: four Int32 in Decimal.GetBits order.
+      Dim ia(3) As Integer
+      For ti As Integer = 0 To 3
+         GetVal(inBuff, inPos, ia(ti))
+      Next
+      outVal = New Decimal(ia)
    End Sub
 
    Private Overloads Shared Sub GetValStrFixed(ByVal inBuff() As Byte, ByRef inPos As Integer, ByRef outVal As String, ByVal ReadLen As Integer)

@@ -187,8 +187,8 @@ Partial Public Class ISAMFile
 
         ' A red node must not have a red child. When one does, this returns True at once and the
         ' subtree below is not checked, even when StopOnErr is False.
-        If n.Color = Color.Red Then
-            If n.Left.Color = Color.Red OrElse n.Right.Color = Color.Red Then
+        If n.Color = _red Then
+            If n.Left.Color = _red OrElse n.Right.Color = _red Then
                 If n.Sentinial Then
                     KeyStr = "**Sentinial**"
                 Else
@@ -221,7 +221,7 @@ Partial Public Class ISAMFile
         ' Nothing counts as height 0, so the walk goes down through sentinels to the end of each
         ' branch.
         If n Is Nothing Then Return (0)
-        If n.Color = Color.Black Then blackcount = 1
+        If n.Color = _black Then blackcount = 1
 
         nLBC = VerBlackCount(n.Left, IndexNum, StopOnErr)
         nRBC = VerBlackCount(n.Right, IndexNum, StopOnErr)
@@ -329,7 +329,7 @@ skipright:
         If Me._root(IndexNum) Is Nothing Then
             SetRoot(Me.CreateNode(IndexNum, newbuff, KeyStart, dRBA, Nothing), IndexNum)
             ' The root is always black.
-            Me._root(IndexNum).Color = Color.Black
+            Me._root(IndexNum).Color = _black
             Return ("")
         End If
 
@@ -413,9 +413,9 @@ skipright:
         ' Removing a red node never changes any black count; removing a black one is mended by
         ' blackening a red child, otherwise the missing black is pushed up through the delete
         ' cases.
-        If n.Color = Color.Black Then
-            If child.Color = Color.Red Then
-                child.Color = Color.Black
+        If n.Color = _black Then
+            If child.Color = _red Then
+                child.Color = _black
             Else
                 Me.DeleteCase1(child, IndexNum)
             End If
@@ -514,9 +514,9 @@ skipright:
         Dim s As ISAMNode
         s = Me.Sibling(n)
 
-        If s.Color = Color.Red Then
-            n.Parent.Color = Color.Red
-            s.Color = Color.Black
+        If s.Color = _red Then
+            n.Parent.Color = _red
+            s.Color = _black
             If (n Is n.Parent.Left) Then
                 Me.RotateLeft(n.Parent, IndexNum)
             Else
@@ -532,11 +532,11 @@ skipright:
 
         ' Parent, sibling and both of its children are black: making the sibling red evens the two
         ' sides, and the shortfall moves up to the parent.
-        If (n.Parent.Color = Color.Black _
-            AndAlso s.Color = Color.Black _
-            AndAlso s.Left.Color = Color.Black _
-            AndAlso s.Right.Color = Color.Black) Then
-            s.Color = Color.Red
+        If (n.Parent.Color = _black _
+            AndAlso s.Color = _black _
+            AndAlso s.Left.Color = _black _
+            AndAlso s.Right.Color = _black) Then
+            s.Color = _red
             Me.DeleteCase1(n.Parent, IndexNum)
         Else
             Me.DeleteCase4(n, IndexNum)
@@ -550,12 +550,12 @@ skipright:
 
         ' A red parent can take the missing black from the sibling by swapping colours, which ends
         ' the fixup.
-        If n.Parent.Color = Color.Red _
-            AndAlso s.Color = Color.Black _
-            AndAlso s.Left.Color = Color.Black _
-            AndAlso s.Right.Color = Color.Black Then
-            s.Color = Color.Red
-            n.Parent.Color = Color.Black
+        If n.Parent.Color = _red _
+            AndAlso s.Color = _black _
+            AndAlso s.Left.Color = _black _
+            AndAlso s.Right.Color = _black Then
+            s.Color = _red
+            n.Parent.Color = _black
         Else
             Me.DeleteCase5(n, IndexNum)
         End If
@@ -568,18 +568,18 @@ skipright:
         ' Turns a sibling whose red child is on the inner side into one whose red child is on the
         ' outer side, which is what DeleteCase6 needs.
         If n Is n.Parent.Left _
-            AndAlso s.Color = Color.Black _
-            AndAlso s.Left.Color = Color.Red _
-            AndAlso s.Right.Color = Color.Black Then
-            s.Color = Color.Red
-            s.Left.Color = Color.Black
+            AndAlso s.Color = _black _
+            AndAlso s.Left.Color = _red _
+            AndAlso s.Right.Color = _black Then
+            s.Color = _red
+            s.Left.Color = _black
             Me.RotateRight(s, IndexNum)
         ElseIf n Is n.Parent.Right _
-            AndAlso s.Color = Color.Black _
-            AndAlso s.Right.Color = Color.Red _
-            AndAlso s.Left.Color = Color.Black Then
-            s.Color = Color.Red
-            s.Right.Color = Color.Black
+            AndAlso s.Color = _black _
+            AndAlso s.Right.Color = _red _
+            AndAlso s.Left.Color = _black Then
+            s.Color = _red
+            s.Right.Color = _black
             Me.RotateLeft(s, IndexNum)
         End If
         Me.DeleteCase6(n, IndexNum)
@@ -593,13 +593,13 @@ skipright:
         ' The sibling takes the parent's colour and place, and its outer child turns black to make
         ' up the removed black.
         s.Color = n.Parent.Color
-        n.Parent.Color = Color.Black
+        n.Parent.Color = _black
 
         If n Is n.Parent.Left Then
-            s.Right.Color = Color.Black
+            s.Right.Color = _black
             Me.RotateLeft(n.Parent, IndexNum)
         Else
-            s.Left.Color = Color.Black
+            s.Left.Color = _black
             Me.RotateRight(n.Parent, IndexNum)
         End If
     End Sub
@@ -607,7 +607,7 @@ skipright:
     Private Sub InsertCase1(ByVal n As ISAMNode, ByVal IndexNum As Integer)
         'if we are the new root are black
         If n.Parent Is Nothing Then
-            n.Color = Color.Black
+            n.Color = _black
             Exit Sub
         End If
         Me.InsertCase2(n, IndexNum)
@@ -615,7 +615,7 @@ skipright:
 
     Private Sub InsertCase2(ByVal n As ISAMNode, ByVal IndexNum As Integer)
         ' if our parent is black then we are done
-        If n.Parent.Color = Color.Black Then Exit Sub
+        If n.Parent.Color = _black Then Exit Sub
         Me.InsertCase3(n, IndexNum)
     End Sub
 
@@ -629,11 +629,11 @@ skipright:
 
         u = Me.Uncle(n)
         ' A missing uncle counts as black.
-        If Not u Is Nothing AndAlso u.Color = Color.Red Then
-            n.Parent.Color = Color.Black
-            u.Color = Color.Black
+        If Not u Is Nothing AndAlso u.Color = _red Then
+            n.Parent.Color = _black
+            u.Color = _black
             g = Me.GrandParent(n)
-            g.Color = Color.Red
+            g.Color = _red
             ' The grandparent turned red and may now clash with its own parent, so the check
             ' starts again from there.
             Me.InsertCase1(g, IndexNum)
@@ -664,8 +664,8 @@ skipright:
         g = Me.GrandParent(n)
         ' The parent turns black and is rotated into the grandparent's place, so the black count
         ' on every path is unchanged.
-        n.Parent.Color = Color.Black
-        g.Color = Color.Red
+        n.Parent.Color = _black
+        g.Color = _red
         If (n Is n.Parent.Left AndAlso n.Parent Is g.Left) Then
             Me.RotateRight(g, IndexNum)
         Else
@@ -702,7 +702,7 @@ skipright:
     Private Sub InsertCase1RRN(ByVal n As RRNSegNode)
 
         If n.Parent Is Nothing Then
-            n.Color = Color.Black
+            n.Color = _black
             Exit Sub
         End If
         Me.InsertCase2RRN(n)
@@ -710,7 +710,7 @@ skipright:
 
     Private Sub InsertCase2RRN(ByVal n As RRNSegNode)
 
-        If n.Parent.Color = Color.Black Then Exit Sub
+        If n.Parent.Color = _black Then Exit Sub
         Me.InsertCase3RRN(n)
     End Sub
 
@@ -719,11 +719,11 @@ skipright:
         Dim g As RRNSegNode
 
         u = Me.UncleRRN(n)
-        If Not u Is Nothing AndAlso u.Color = Color.Red Then
-            n.Parent.Color = Color.Black
-            u.Color = Color.Black
+        If Not u Is Nothing AndAlso u.Color = _red Then
+            n.Parent.Color = _black
+            u.Color = _black
             g = Me.GrandParentRRN(n)
-            g.Color = Color.Red
+            g.Color = _red
             Me.InsertCase1RRN(g)
         Else
             Me.InsertCase4RRN(n)
@@ -748,8 +748,8 @@ skipright:
         Dim g As RRNSegNode
 
         g = Me.GrandParentRRN(n)
-        n.Parent.Color = Color.Black
-        g.Color = Color.Red
+        n.Parent.Color = _black
+        g.Color = _red
         If n Is n.Parent.Left AndAlso n.Parent Is g.Left Then
             Me.RotateRightRRN(g)
         Else
