@@ -24,7 +24,7 @@ Partial Public Class ISAMFile
             _status.ErrNum = 1
             _status.MiscErr = True
             _status.ErrStr = "Errors detected."
-            AddRtnStr(EdStdErrMeth("Clear"))
+            AddRtnStr(EdStdErrMeth("Verify"))
             Return _rtnStr
         End If
 
@@ -170,7 +170,7 @@ Done:
             _status.ErrNum = 1
             _status.MiscErr = True
             _status.ErrStr = "Errors detected."
-            AddRtnStr(EdStdErrMeth("Clear"))
+            AddRtnStr(EdStdErrMeth("Reorg"))
             Return _rtnStr
         End If
 

@@ -113,6 +113,7 @@ Partial Public Class ISAMFile
         nPrevDataHdr.NextRBA = -1       'End of Chain
         'Get new RRN
         nPrevDataHdr.RRN = GetNextRRN()
+        _createDataRRN = nPrevDataHdr.RRN
         'Write New Data Hdr
         WriteDataHdr(curDataRBA, nPrevDataHdr)
 

@@ -443,7 +443,7 @@ skipright:
                 Me.SetRoot(child, IndexNum)
             End If
         Else
-            If n.Parent.Left Is n Then
+            If SameNode(n.Parent.Left, n) Then
                 n.Parent.Left = child
             Else
                 n.Parent.Right = child
@@ -457,6 +457,24 @@ skipright:
         Return n.Sentinial
     End Function
 
+    ''' <summary>
+    ''' Every Left, Right or Parent get builds a new wrapper, so nodes are the same when their RBAs
+    ''' are. Nothing equals only Nothing; sentinels all have RBA 0, so two sentinels are the same
+    ''' leaf.
+    ''' </summary>
+    Private Function SameNode(ByVal x1 As ISAMNode, ByVal x2 As ISAMNode) As Boolean
+        If x1 Is Nothing OrElse x2 Is Nothing Then Return x1 Is x2
+        Return x1.RBA = x2.RBA
+    End Function
+
+    ''' <summary>
+    ''' Same test for the RRN segment tree, whose sentinel has RBA -1.
+    ''' </summary>
+    Private Function SameNode(ByVal x1 As RRNSegNode, ByVal x2 As RRNSegNode) As Boolean
+        If x1 Is Nothing OrElse x2 Is Nothing Then Return x1 Is x2
+        Return x1.RBA = x2.RBA
+    End Function
+
     Private Sub RotateLeft(ByVal x As ISAMNode, ByVal IndexNum As Integer)
         Dim y As ISAMNode
 
@@ -467,7 +485,7 @@ skipright:
         If Not y.Left Is Nothing Then y.Left.Parent = x
         If Not y Is Nothing Then y.Parent = x.Parent
         If Not x.Parent Is Nothing Then
-            If x Is x.Parent.Left Then
+            If SameNode(x, x.Parent.Left) Then
                 x.Parent.Left = y
             Else
                 x.Parent.Right = y
@@ -488,7 +506,7 @@ skipright:
         If Not y.Right Is Nothing Then y.Right.Parent = x
         If Not y Is Nothing Then y.Parent = x.Parent
         If Not x.Parent Is Nothing Then
-            If x Is x.Parent.Right Then
+            If SameNode(x, x.Parent.Right) Then
                 x.Parent.Right = y
             Else
                 x.Parent.Left = y
@@ -517,7 +535,7 @@ skipright:
         If s.Color = _red Then
             n.Parent.Color = _red
             s.Color = _black
-            If (n Is n.Parent.Left) Then
+            If (SameNode(n, n.Parent.Left)) Then
                 Me.RotateLeft(n.Parent, IndexNum)
             Else
                 Me.RotateRight(n.Parent, IndexNum)
@@ -567,14 +585,14 @@ skipright:
         s = Me.Sibling(n)
         ' Turns a sibling whose red child is on the inner side into one whose red child is on the
         ' outer side, which is what DeleteCase6 needs.
-        If n Is n.Parent.Left _
+        If SameNode(n, n.Parent.Left) _
             AndAlso s.Color = _black _
             AndAlso s.Left.Color = _red _
             AndAlso s.Right.Color = _black Then
             s.Color = _red
             s.Left.Color = _black
             Me.RotateRight(s, IndexNum)
-        ElseIf n Is n.Parent.Right _
+        ElseIf SameNode(n, n.Parent.Right) _
             AndAlso s.Color = _black _
             AndAlso s.Right.Color = _red _
             AndAlso s.Left.Color = _black Then
@@ -595,7 +613,7 @@ skipright:
         s.Color = n.Parent.Color
         n.Parent.Color = _black
 
-        If n Is n.Parent.Left Then
+        If SameNode(n, n.Parent.Left) Then
             s.Right.Color = _black
             Me.RotateLeft(n.Parent, IndexNum)
         Else
@@ -648,10 +666,10 @@ skipright:
         g = Me.GrandParent(n)
         ' An inner grandchild is first rotated to the outer side; n then refers to the former
         ' parent, now its child.
-        If n Is n.Parent.Right AndAlso n.Parent Is g.Left Then
+        If SameNode(n, n.Parent.Right) AndAlso SameNode(n.Parent, g.Left) Then
             Me.RotateLeft(n.Parent, IndexNum)
             n = n.Left
-        ElseIf n Is n.Parent.Left AndAlso n.Parent Is g.Right Then
+        ElseIf SameNode(n, n.Parent.Left) AndAlso SameNode(n.Parent, g.Right) Then
             Me.RotateRight(n.Parent, IndexNum)
             n = n.Right
         End If
@@ -666,7 +684,7 @@ skipright:
         ' on every path is unchanged.
         n.Parent.Color = _black
         g.Color = _red
-        If (n Is n.Parent.Left AndAlso n.Parent Is g.Left) Then
+        If (SameNode(n, n.Parent.Left) AndAlso SameNode(n.Parent, g.Left)) Then
             Me.RotateRight(g, IndexNum)
         Else
             Me.RotateLeft(g, IndexNum)
@@ -684,14 +702,14 @@ skipright:
 
         g = Me.GrandParent(n)
         If g Is Nothing Then Return Nothing
-        If n.Parent Is g.Left Then Return g.Right
+        If SameNode(n.Parent, g.Left) Then Return g.Right
         Return g.Left
     End Function
 
     Private Function Sibling(ByVal n As ISAMNode) As ISAMNode
         ' Needs n.Parent to be set; the delete cases call this only after DeleteCase1 has returned
         ' for a root.
-        If n Is n.Parent.Left Then Return n.Parent.Right
+        If SameNode(n, n.Parent.Left) Then Return n.Parent.Right
         Return n.Parent.Left
     End Function
 
@@ -734,10 +752,10 @@ skipright:
         Dim g As RRNSegNode
 
         g = Me.GrandParentRRN(n)
-        If n Is n.Parent.Right AndAlso n.Parent Is g.Left Then
+        If SameNode(n, n.Parent.Right) AndAlso SameNode(n.Parent, g.Left) Then
             Me.RotateLeftRRN(n.Parent)
             n = n.Left
-        ElseIf n Is n.Parent.Left AndAlso n.Parent Is g.Right Then
+        ElseIf SameNode(n, n.Parent.Left) AndAlso SameNode(n.Parent, g.Right) Then
             Me.RotateRightRRN(n.Parent)
             n = n.Right
         End If
@@ -750,7 +768,7 @@ skipright:
         g = Me.GrandParentRRN(n)
         n.Parent.Color = _black
         g.Color = _red
-        If n Is n.Parent.Left AndAlso n.Parent Is g.Left Then
+        If SameNode(n, n.Parent.Left) AndAlso SameNode(n.Parent, g.Left) Then
             Me.RotateRightRRN(g)
         Else
             Me.RotateLeftRRN(g)
@@ -772,7 +790,7 @@ skipright:
         If g Is Nothing Then
             Return Nothing
         End If
-        If n.Parent Is g.Left Then
+        If SameNode(n.Parent, g.Left) Then
             Return g.Right
         Else
             Return g.Left
@@ -780,7 +798,7 @@ skipright:
     End Function
 
     Private Function SiblingRRN(ByVal n As RRNSegNode) As RRNSegNode
-        If n Is n.Parent.Left Then
+        If SameNode(n, n.Parent.Left) Then
             Return n.Parent.Right
         Else
             Return n.Parent.Left
@@ -796,7 +814,7 @@ skipright:
         If Not y.Left Is Nothing Then y.Left.Parent = x
         If Not y Is Nothing Then y.Parent = x.Parent
         If Not x.Parent Is Nothing Then
-            If x Is x.Parent.Left Then
+            If SameNode(x, x.Parent.Left) Then
                 x.Parent.Left = y
             Else
                 x.Parent.Right = y
@@ -818,7 +836,7 @@ skipright:
         If Not y.Right Is Nothing Then y.Right.Parent = x
         If Not y Is Nothing Then y.Parent = x.Parent
         If Not x.Parent Is Nothing Then
-            If x Is x.Parent.Right Then
+            If SameNode(x, x.Parent.Right) Then
                 x.Parent.Right = y
             Else
                 x.Parent.Left = y

@@ -412,8 +412,8 @@ Public Class ISAMNode
     End Property
 
     ''' <summary>
-    ''' Nodes are ordered by key, not by identity: two different nodes with equal keys are "=". Use
-    ''' Is when the same node object is meant. Nothing sorts below any node, and a sentinel sorts
+    ''' Nodes are ordered by key, not by identity: two different nodes with equal keys are "=".
+    ''' Compare RBAs when the same node is meant. Nothing sorts below any node, and a sentinel sorts
     ''' below any real node.
     ''' </summary>
     Private Shared Function Comp(ByVal x1 As ISAMNode, ByVal x2 As ISAMNode) As Integer
