@@ -593,9 +593,10 @@ Done:
 
         ColIdx = _OindexNum
 
-        ' The Std edition refuses the stored-order and RRN reads. This check runs before
-        ' InitStatus, so no file state is touched.
+        ' The Std edition refuses the stored-order and RRN reads before any file state is
+        ' touched.
         If Me.ISAMEdition = QUAVABEXEdition.Std Then
+            InitStatus(False)
             _status.ErrNum = 1
             _status.MiscErr = True
             _status.ErrStr = EdStdErrMeth("GetNextSeq")
@@ -613,6 +614,7 @@ Done:
         ColIdx = _OindexNum
 
         If Me.ISAMEdition = QUAVABEXEdition.Std Then
+            InitStatus(False)
             _status.ErrNum = 1
             _status.MiscErr = True
             _status.ErrStr = EdStdErrMeth("GetPrevSeq")
@@ -630,6 +632,7 @@ Done:
         ColIdx = _OindexNum
 
         If Me.ISAMEdition = QUAVABEXEdition.Std Then
+            InitStatus(False)
             _status.ErrNum = 1
             _status.MiscErr = True
             _status.ErrStr = EdStdErrMeth("GetFirstSeq")
@@ -647,6 +650,7 @@ Done:
         ColIdx = _OindexNum
 
         If Me.ISAMEdition = QUAVABEXEdition.Std Then
+            InitStatus(False)
             _status.ErrNum = 1
             _status.MiscErr = True
             _status.ErrStr = EdStdErrMeth("GetLastSeq")
@@ -664,6 +668,7 @@ Done:
         ColIdx = _OindexNum
 
         If Me.ISAMEdition = QUAVABEXEdition.Std Then
+            InitStatus(False)
             _status.ErrNum = 1
             _status.MiscErr = True
             _status.ErrStr = EdStdErrMeth("GetRRN")
