@@ -61,7 +61,7 @@ Partial Public Class ISAMFile
         _fs = New IO.FileStream(_fileName, IO.FileMode.Open, iAccess, iShare, iBuffSize)
         ' Only error 32 is retried; any other open failure returns at once.
         Exit Do
-      Catch ex As System.IO.IOException When Err.LastDllError = &H20
+      Catch ex As System.IO.IOException When (ex.HResult And &HFFFF) = &H20
         ' 32 - Another process has exclusive access to this file
         If Date.Now > WaitStop Then
           _status.ErrNum = ISAMErrNum.ResourceLocked

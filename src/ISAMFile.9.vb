@@ -224,7 +224,7 @@ Partial Public Class ISAMFile
                LockArea = True
                'No exception, the dataarea is locked (including a network share)
                Exit Do
-            Catch ex As System.IO.IOException When Err.LastDllError = ERROR_LOCK_VIOLATION
+            Catch ex As System.IO.IOException When (ex.HResult And &HFFFF) = ERROR_LOCK_VIOLATION
                If Date.Compare(Date.Now, EndTime) > 0 Then
                   'its past the last end-time
                   LockArea = False
