@@ -38,6 +38,12 @@ Module Helpers
         Assert.True(f.Status.OK, f.Status.ErrStr)
     End Sub
 
+    Sub AddRows(ByVal f As ISAMFile, ByVal ids As IEnumerable(Of Integer))
+        For Each id As Integer In ids
+            AddRow(f, id)
+        Next
+    End Sub
+
     ''' <summary>Scrambled distinct Ids: (i * 7919) Mod 1009 for i = 1 to count.</summary>
     Function Scrambled(ByVal count As Integer) As List(Of Integer)
         Dim ids As New List(Of Integer)

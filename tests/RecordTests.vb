@@ -10,9 +10,7 @@ Public Class RecordTests
     <Fact>
     Public Sub GetKeyFillsTheRowOrReportsNotFound()
         Dim f As ISAMFile = OpenNew()
-        For Each id As Integer In {5, 3, 8}
-            AddRow(f, id)
-        Next
+        AddRows(f, {5, 3, 8})
         Dim r As DataRow = FindRow(f, 8, ISAMRecLock.No)
         Assert.True(f.Status.OK, f.Status.ErrStr)
         Assert.Equal("n8", r("Name"))
@@ -28,9 +26,7 @@ Public Class RecordTests
     <Fact>
     Public Sub ReWriteNeedsALockedReadChangesValuesMovesKeysAndRefusesDuplicates()
         Dim f As ISAMFile = OpenNew()
-        For Each id As Integer In {10, 20, 30, 40, 50}
-            AddRow(f, id)
-        Next
+        AddRows(f, {10, 20, 30, 40, 50})
         Dim r As DataRow = FindRow(f, 20, ISAMRecLock.No)
         r("Name") = "changed"
         f.ReWrite(r)
@@ -68,9 +64,7 @@ Public Class RecordTests
     <Fact>
     Public Sub DeleteNeedsALockedReadAndTheEmptiedFileTakesNewRows()
         Dim f As ISAMFile = OpenNew()
-        For Each id As Integer In {1, 2, 3}
-            AddRow(f, id)
-        Next
+        AddRows(f, {1, 2, 3})
         FindRow(f, 2, ISAMRecLock.No)
         f.Delete()
         Assert.Equal(4, f.Status.ErrNum)

@@ -100,9 +100,7 @@ Public Class TableTests
     Public Sub RowsPersistAcrossCloseAndAReadOnlyOpen()
         Dim f As ISAMFile = OpenNew()
         Dim ids As List(Of Integer) = Scrambled(50)
-        For Each id As Integer In ids
-            AddRow(f, id)
-        Next
+        AddRows(f, ids)
         Dim fileName As String = f.FileName
         f.Close()
 

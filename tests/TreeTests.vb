@@ -4,9 +4,7 @@ Public Class TreeTests
     Public Sub ScrambledRowsComeBackInKeyOrderBothWays()
         Dim f As ISAMFile = OpenNew()
         Dim ids As List(Of Integer) = Scrambled(1000)
-        For Each id As Integer In ids
-            AddRow(f, id)
-        Next
+        AddRows(f, ids)
         ids.Sort()
         Assert.Equal(ids, ReadIds(f))
         ids.Reverse()
@@ -17,9 +15,7 @@ Public Class TreeTests
     <Fact>
     Public Sub TreeStaysRedBlackAndCountsEveryRecord()
         Dim f As ISAMFile = OpenNew()
-        For Each id As Integer In Scrambled(200)
-            AddRow(f, id)
-        Next
+        AddRows(f, Scrambled(200))
         Assert.Equal(f.NumRecords, CheckTree(f))
         f.Close()
     End Sub
@@ -28,9 +24,7 @@ Public Class TreeTests
     Public Sub DeletingEveryOtherRowAndAddingKeepsOrderAndCounts()
         Dim f As ISAMFile = OpenNew()
         Dim ids As List(Of Integer) = Scrambled(200)
-        For Each id As Integer In ids
-            AddRow(f, id)
-        Next
+        AddRows(f, ids)
         Dim kept As New List(Of Integer)
         For i As Integer = 0 To ids.Count - 1
             If i Mod 2 = 1 Then kept.Add(ids(i)) : Continue For
