@@ -23,9 +23,9 @@ Module Helpers
         Return fileName
     End Function
 
-    Function OpenNew(Optional ByVal attrs As CreateAttrs = Nothing) As ISAMFile
+    Function OpenNew(Optional ByVal attrs As CreateAttrs = Nothing, Optional ByVal share As ISAMShare = ISAMShare.None) As ISAMFile
         Dim f As New ISAMFile
-        f.Open(CreateFile(attrs), ISAMAccess.ReadWrite, ISAMShare.None)
+        f.Open(CreateFile(attrs), ISAMAccess.ReadWrite, share)
         Assert.True(f.Status.OK, f.Status.ErrStr)
         Return f
     End Function

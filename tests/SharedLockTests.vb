@@ -25,14 +25,12 @@ Public Class SharedLockTests
 
     <Fact>
     Public Sub ALockedRecordMakesAnotherProcessWaitForIt()
-        Dim fileName As String = CreateFile()
-        Dim f As New ISAMFile
-        f.Open(fileName, ISAMAccess.ReadWrite, ISAMShare.ReadWrite)
+        Dim f As ISAMFile = OpenNew(Nothing, ISAMShare.ReadWrite)
         AddRow(f, 1)
 
         ' CodeBase, not Location: the test runner may run a shadow copy without IXTADOR.dll beside it.
         Dim exe As String = New Uri(GetType(SharedLockTests).Assembly.CodeBase).LocalPath
-        Dim info As New ProcessStartInfo("mono", """" & exe & """ hold """ & fileName & """")
+        Dim info As New ProcessStartInfo("mono", """" & exe & """ hold """ & f.FileName & """")
         info.UseShellExecute = False
         info.RedirectStandardOutput = True
         Using other As Process = Process.Start(info)
