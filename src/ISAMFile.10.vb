@@ -431,7 +431,7 @@ NxtCnt:
       ' -1 marks an empty pointer. Any other pointer plus its record length must end within the
       ' file, so a root at 4000 with length 100 fails in a file of 4050 bytes.
       If Not (_HdrDyn.RootRBA(i) = -1) Then
-        If _HdrDyn.RootRBA(i) + _HdrStc.NodeDataLen(i) > _fs.Length Then
+        If _HdrDyn.RootRBA(i) + _HdrStc.NodeLen(i) > _fs.Length Then
           AddRtnStr("Index " & IndexDesc(i).Name & _
                  ", Root RBA + recl (" & _HdrDyn.RootRBA(i) & _
                  ") > EOD(" & _fs.Length & ")")
@@ -439,22 +439,22 @@ NxtCnt:
       End If
       'NodeAvail RBAs
       If Not (_HdrDyn.FNodeAvail(i) = -1) Then
-        If _HdrDyn.FNodeAvail(i) + _HdrStc.NodeDataLen(i) > _fs.Length Then
+        If _HdrDyn.FNodeAvail(i) + _HdrStc.NodeLen(i) > _fs.Length Then
           AddRtnStr("Index " & IndexDesc(i).Name & _
                  ", First Key Avail RBA + recl (" & _HdrDyn.FNodeAvail(i) & _
                  ") > EOD (" & _fs.Length & ")")
         End If
-        If _HdrDyn.LNodeAvail(i) + _HdrStc.NodeDataLen(i) > _fs.Length Then
+        If _HdrDyn.LNodeAvail(i) + _HdrStc.NodeLen(i) > _fs.Length Then
           AddRtnStr("Index " & IndexDesc(i).Name & _
                  ", Last Key Avail RBA + recl (" & _HdrDyn.LNodeAvail(i) & _
                  ") > EOD (" & _fs.Length & ")")
         End If
-        b1 = (_HdrDyn.FNodeAvail(i) = -1)
-        b2 = (_HdrDyn.LNodeAvail(i) = -1)
-        If b1 <> b2 Then
-          AddRtnStr("Index " & IndexDesc(i).Name & _
-                 ", First/Last Key Avail RBA, only 1 is null.")
-        End If
+      End If
+      b1 = (_HdrDyn.FNodeAvail(i) = -1)
+      b2 = (_HdrDyn.LNodeAvail(i) = -1)
+      If b1 <> b2 Then
+        AddRtnStr("Index " & IndexDesc(i).Name & _
+               ", First/Last Key Avail RBA, only 1 is null.")
       End If
 
       ' NumRecs is shared by all indexes, so each root must agree with it: set when there are
@@ -481,11 +481,11 @@ NxtCnt:
                _HdrDyn.LDataAvail & _
                ") > EOD (" & _fs.Length & ")")
       End If
-      b1 = (_HdrDyn.FDataAvail = -1)
-      b2 = (_HdrDyn.LDataAvail = -1)
-      If b1 <> b2 Then
-        AddRtnStr("First/Last Data Avail RBA, only 1 is null.")
-      End If
+    End If
+    b1 = (_HdrDyn.FDataAvail = -1)
+    b2 = (_HdrDyn.LDataAvail = -1)
+    If b1 <> b2 Then
+      AddRtnStr("First/Last Data Avail RBA, only 1 is null.")
     End If
 
     'NumRecs
@@ -505,11 +505,11 @@ NxtCnt:
                _HdrDyn.LData & _
                ") > EOD (" & _fs.Length & ")")
       End If
-      b1 = (_HdrDyn.FData = -1)
-      b2 = (_HdrDyn.LData = -1)
-      If b1 <> b2 Then
-        AddRtnStr("First/Last Data RBA, only 1 is null.")
-      End If
+    End If
+    b1 = (_HdrDyn.FData = -1)
+    b2 = (_HdrDyn.LData = -1)
+    If b1 <> b2 Then
+      AddRtnStr("First/Last Data RBA, only 1 is null.")
     End If
 
   End Sub
@@ -556,6 +556,10 @@ NxtCnt:
         End If
       End If
       _verNodeCount += 1
+      If _verNodeCount * _HdrStc.NodeLen(IndexNum) > _fs.Length Then
+        AddRtnStr(ErrStr & ", chain loops.")
+        Return True
+      End If
       rba = NodeA.NextRBA
     Loop
     Return False
@@ -600,6 +604,10 @@ NxtCnt:
         End If
       End If
       _verNodeCount += 1
+      If _verNodeCount * _HdrStc.NodeLen(IndexNum) > _fs.Length Then
+        AddRtnStr(ErrStr & ", chain loops.")
+        Return True
+      End If
       rba = NodeA.PrevRBA
     Loop
     Return False

@@ -87,7 +87,7 @@ Partial Public Class ISAMFile
             CBE.Dispose()
             CBE = Nothing
         Catch ex As Exception
-
+            If Not CBE Is Nothing Then CBE.Dispose()
             rc = -10
             _EncrMsg = ex.Message
             Return rc

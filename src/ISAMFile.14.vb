@@ -311,6 +311,10 @@ Partial Public Class ISAMFile
             ' again with the Open lock and opened for editing directly.
             If fldK Is Nothing Then
                 _isamFile.GetRRN(txtRRN.Text, DVal, ISAMRecLock.Open)
+                If Not _isamFile.Status.OK Then
+                    lblMsg.Text = "Error: " & _isamFile.Status.ErrStr
+                    Return
+                End If
                 Dim frm As New FormData()
                 frm.ShowDialog(_isamFile, DVal, _font, _icon, _mode)
             Else

@@ -413,8 +413,13 @@ Partial Public Class ISAMFile
                                     fldD(i).Text = Trim(fldD(i).Text)
                                     ' The remaining types are the integer types. ValToInt writes
                                     ' the converted value straight into the row item and returns
-                                    ' error text, which is empty on success.
-                                    lblMsg.Text = ValToInt(_datavalue.Item(i), fldD(i).Text)
+                                    ' error text, which is empty on success. The row item throws
+                                    ' for a number outside the column's range.
+                                    Try
+                                        lblMsg.Text = ValToInt(_datavalue.Item(i), fldD(i).Text)
+                                    Catch ex As Exception
+                                        lblMsg.Text = "Value is out of range for this field."
+                                    End Try
                                     If lblMsg.Text <> "" Then
                                         'ValToInt will modify the message for error
                                         'text to the user.

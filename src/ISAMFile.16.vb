@@ -144,7 +144,7 @@ Partial Public Class ISAMFile
                         _isamfile.GetNextSeq(tDataRow, ISAMRecLock.No)    'get next record
                     End If
                     If Not (_isamfile.Status.OK) Then
-                        If Not (_isamfile.Status.EOF) Then
+                        If Not (_isamfile.Status.EOF Or _isamfile.Status.NotFound) Then
                             Return ("Error reading first record:" & _isamfile.Status.ErrStr)
                         End If
                     End If
@@ -339,7 +339,7 @@ Partial Public Class ISAMFile
                 iTxtW = CInt(iTxtW * 0.6)           'calc average characters
                 wid = iLW + 10
                 If iTxtW > wid Then wid = iTxtW
-                LV1.Columns.Add(_isamfile.DataColDesc(idx).ColumnName, wid, align)
+                LV1.Columns.Add(colTitle, wid, align)
             Next                                'add next column
             '
             'Build the First Record row

@@ -38,7 +38,9 @@ Partial Public Class ISAMFile
             Next
 
             'show the form asking user to delete
-            If frmItemDlt.ShowDialog(_font, _icon) <> DialogResult.OK Then
+            Dim DltResult As DialogResult = frmItemDlt.ShowDialog(_font, _icon)
+            frmItemDlt.frmItemDlt1.Dispose()
+            If DltResult <> DialogResult.OK Then
                 ' Any result but OK counts as a cancel, including closing the window, and then
                 ' nothing is touched.
                 lblMsg.Text = "Delete cancelled."
@@ -62,13 +64,15 @@ Partial Public Class ISAMFile
                 ' leaves the list.
                 If _isamfile.Status.NotFound = True Then
                 ElseIf _isamfile.Status.OK = False Then
-                    ' The row is removed from the list whatever the file status was, and
+                    ' A row whose record could not be read or deleted stays in the list, and
                     ' lblMsg keeps only the last error when several rows fail.
                     lblMsg.Text = "Error reading File :" & _isamfile.Status.ErrStr
+                    Continue For
                 Else
                     _isamfile.Delete()
                     If _isamfile.Status.OK = False Then
                         lblMsg.Text = "Error removing items from File:" & _isamfile.Status.ErrStr
+                        Continue For
                     Else
                     End If
                 End If

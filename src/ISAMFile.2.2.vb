@@ -60,6 +60,7 @@ Partial Public Class ISAMFile
     Private Shared Function GetStringHeight(sStr As String, fFont As Font) As Single
         Dim lbl As New Label
         lbl.AutoSize = True
+        lbl.Font = fFont
         lbl.Text = sStr
         Return lbl.Size.Height
     End Function
@@ -77,6 +78,7 @@ Partial Public Class ISAMFile
         R = (g.MeasureString(sStr, fFont).Width) + (fFont.SizeInPoints / 3)
         g.Dispose()
         g = Nothing
+        lbl.Dispose()
         Return R
     End Function
     Private Shared Function GetLabelWidth(sStr As String, fFont As Font) As Single

@@ -221,6 +221,7 @@ Done:
                     ' Delete the node in each index associated with the row.
                     For TmpInt = 0 To ArrUBound(IndexDesc)
 
+                        logNode = Nothing
                         Try
                             logNode = New ISAMNode(Me, TmpInt, DataHdr.NodeRBA(TmpInt), -1)
 
@@ -255,6 +256,9 @@ Done:
                     End If
 
                     If TmpStr <> "" Then
+                        _status.ErrNum = 1
+                        _status.MiscErr = True
+                        _status.ErrStr = TmpStr
                         GoTo Done
                     End If
 
@@ -523,6 +527,7 @@ Done:
                             SetHoldRow(DataValue)
 
                         Catch caught As Exception
+                            UnlockDataRec()
                             TmpStr = "Error retrieving data record:" & caught.Message
                             _status.ErrNum = 1
                             _status.MiscErr = True

@@ -23,8 +23,9 @@ Partial Public Class ISAMFile
         ''' </summary>
         Public Sub New(inFile As ISAMFile, inRec As RRNNodeRec)
             _file = inFile
+            RBA = _file._fs.Length
             Try
-                _file.WriteRRNNode(_file._fs.Length, inRec)
+                _file.WriteRRNNode(RBA, inRec)
             Catch ex As Exception
                 Throw New Exception("Error writing RRNSeg Node at RBA " & RBA & ":" & ex.Message)
             End Try
@@ -147,7 +148,11 @@ Partial Public Class ISAMFile
                 ' The sentinel has no record, so its parent is held only in memory and never
                 ' written. The getter still returns Nothing for it.
                 If RBA = -1 Then
-                    _parentRBA = value.RBA
+                    If value Is Nothing Then
+                        _parentRBA = -1
+                    Else
+                        _parentRBA = value.RBA
+                    End If
                     Exit Property
                 End If
                 Dim R As RRNNodeRec
@@ -235,6 +240,9 @@ Partial Public Class ISAMFile
         ''' </summary>
         Public Property RRN As Int64()
             Get
+                If RBA = -1 Then
+                    Return Nothing
+                End If
                 Try
                     Dim R As RRNNodeRec = _file.ReadRRNNode(RBA)
                     Return R.RRN

@@ -415,7 +415,7 @@ CloseFiles:
         If Caption Is Nothing Then Caption = ColumnName
         cX.Caption = Caption
 
-        If DftVal <> "" Then cX.DefaultValue = DftVal
+        If DftVal IsNot Nothing AndAlso DftVal.ToString <> "" Then cX.DefaultValue = DftVal
 
         If DataType Is GetType(String) Then
             If MaxLen < 1 Then

@@ -202,11 +202,11 @@ Partial Public Class ISAMFile
     For X = 0 To inLen - 1
       ' Adding 128 modulo 256 flips the high bit, e.g. 5 becomes 133 and 200 becomes 72. Running
       ' it twice gives back the original bytes.
-      iData = inBuff(X) + 128
+      iData = inBuff(iStart) + 128
       If (iData > 255) Then
         iData = iData - 256
       End If
-      inBuff(X) = CType(iData, Byte)
+      inBuff(iStart) = CType(iData, Byte)
       iStart = iStart + 1
     Next X
   End Sub

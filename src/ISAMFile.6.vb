@@ -656,6 +656,7 @@ Partial Public Class ISAMFile
                 SetHoldRow(DataValue)
             End If
         Catch ex As Exception
+            UnlockDataRec()
             retVal = ex.Message
             _status.ErrNum = ISAMErrNum.MiscErr
             _status.MiscErr = True
@@ -891,6 +892,7 @@ Exit_Function:
             ResetCur("")
             _lastRRN = tOnRec
         Catch ex As Exception
+            UnlockDataRec()
             retVal = ex.Message
             _status.ErrNum = ISAMErrNum.MiscErr
             _status.MiscErr = True

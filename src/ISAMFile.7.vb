@@ -118,6 +118,7 @@ Partial Public Class ISAMFile
             Call ResetCur("")
             _lastRRN = DHdr.RRN
         Catch ex As Exception
+            UnlockDataRec()
             RetMsg = ex.Message
             _status.ErrNum = 1
             _status.MiscErr = True

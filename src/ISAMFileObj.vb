@@ -291,12 +291,12 @@ skipright:
                     Dhdr = Me.ReadDataHdr(RBA)
                     If Not Dhdr.RRN = i Then
                         Me.AddRtnStr("Error retrieving Data rec at RRN " & i & ": RRN mismatch (" & i & ", " & Dhdr.RRN & ").")
-                        VerRet = False : If StopOnErr Then Return VerRet
+                        VerRet = True : If StopOnErr Then Return VerRet
                     End If
                 End If
             Catch ex As Exception
                 Me.AddRtnStr("Error retrieving Data rec at RRN " & i & ": " & ex.Message)
-                VerRet = False : If StopOnErr Then Return VerRet
+                VerRet = True : If StopOnErr Then Return VerRet
             End Try
         Next
         Return VerRet

@@ -10,6 +10,10 @@ Public Class TableTests
         Assert.Throws(Of Exception)(Sub() ISAMFile.AddColumn(tbl, "S", GetType(String)))
         Assert.Throws(Of Exception)(Sub() ISAMFile.AddColumn(tbl, "B", GetType(Byte())))
         Assert.Equal(0, tbl.Columns.Count)
+        ISAMFile.AddColumn(tbl, "Qty", GetType(Integer), , , , 5)
+        ISAMFile.AddColumn(tbl, "Code", GetType(String), 4, , , "")
+        Assert.Equal(5, tbl.NewRow()("Qty"))
+        Assert.Equal(DBNull.Value, tbl.Columns("Code").DefaultValue)
 
         Dim idx As New ISAMFile.IdxDesc
         ISAMFile.AddIndex(idx, "ByCode")
