@@ -6,10 +6,6 @@ Imports System.ComponentModel
 Imports System.Diagnostics
 Imports System.Security.Cryptography
 Imports System.Reflection
-Imports IXTADOR.ErrUtils
-Imports IXTADOR.CvtUtils
-Imports IXTADOR.MiscUtils
-Imports IXTADOR.DTUtils
 Imports Microsoft.Win32
 
 Partial Public Class ISAMFile

@@ -1,9 +1,7 @@
 Imports System
 Imports System.Drawing
 Imports System.Windows.Forms
-Imports BDSVIDEO3
 Imports System.CodeDom
-Imports QUAVABEX_COM
 Partial Public Class ISAMFile
 	
 	
