@@ -13,7 +13,6 @@ Partial Public Class ISAMFile
                             ByVal IndexDesc() As IndexRec, _
                             ByVal DataColDesc() As DataColRec) As Integer
     Dim Cols As IndexFldRec()
-    Dim ColLen As Integer
     Dim ODp1, ODp2 As Integer
     Dim v1Byte, v2Byte As Byte
     Dim v1Int16, v2Int16 As Int16
@@ -27,7 +26,6 @@ Partial Public Class ISAMFile
     Dim v1ByteArray(), v2ByteArray() As Byte
     Dim CompRtn As Integer
     Dim ColNum As Integer
-    Dim Cnt As Integer
 
     Cols = IndexDesc(IndexNum).IndexFld
 
@@ -149,7 +147,7 @@ Partial Public Class ISAMFile
     Return i
   End Function
   Private Shared Function CompByteArrays(ByVal a1() As Byte, ByVal a2() As Byte) As Integer
-    Dim i1, i2, i, m, q As Integer
+    Dim i1, i2, i, m As Integer
 
     ' Nothing sorts before any array, including an empty one.
     If a1 Is Nothing And a2 Is Nothing Then
@@ -187,7 +185,7 @@ Partial Public Class ISAMFile
   ''' must read the same layout.
   ''' </summary>
   Private Function RowToKeyBuff(ByVal inRow As DataRow, ByVal IndexNum As Integer) As Byte()
-    Dim ColNum, Ptr, KeyBuffLen As Integer
+    Dim ColNum, Ptr As Integer
 
     Dim v1Byte As Byte
     Dim v1Int16 As Int16

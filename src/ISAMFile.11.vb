@@ -47,7 +47,6 @@ Partial Public Class ISAMFile
         Dim outBuff As Byte() = New Byte(outL - 1) {}
         Array.Copy(_WorkBuff, outBuff, outL)
 
-        Dim LogS As String = System.Text.Encoding.ASCII.GetString(outBuff)
         Return outBuff
     End Function
 

@@ -51,7 +51,6 @@ Partial Public Class ISAMFile
             '          builds a set of controls, customized for the number of fields,
             '          labels, font, and captions.
             Dim buttonAreaY As Integer  'space taken up by buttons
-            Dim msgAreaY As Integer     'space taken up by form
             Dim fLeftMargin As Integer  'margins on left and right side of screen
             Dim fRightMargin As Integer
             Dim fBottomMargin As Integer 'margin on bottom of screen
@@ -64,8 +63,7 @@ Partial Public Class ISAMFile
             Dim fMaxTxtWid As Integer   'maximum width of a label
             Dim fMinFormHt As Integer   'minimum form height
             Dim fMaxFormWid As Integer  'maximum width of form
-            Dim fLabelWid As Integer    'width of a single label or button
-            Dim x, xWork, y, yWork As Integer
+            Dim xWork As Integer
             Dim i As Integer            'loop var
             Dim w As Integer            'right edge of the widest field
             ' Set by reference by BldCheckBox and BldTextBox.
@@ -116,7 +114,6 @@ Partial Public Class ISAMFile
             ' input length.
             Dim fldBtnWid As Integer 'fixed width of button on BLOB
             Dim fldTop, fldHt As Integer
-            Dim labelWid As Integer
             lblMaxWid = 0
             fldMaxWid = 0
             fldTop = buttonAreaY

@@ -217,7 +217,6 @@ Partial Public Class ISAMFile
         '     Initialize the form, define the controls and the layout/behavior
         Private Sub BldFormControls(ByVal Font As Font)
             Const formIdealHeightMax As Integer = 20
-            Const formIdealHeightMin As Integer = 20
             Const formIdealWidthMax As Integer = 20
             Const formIdealWidthMin As Integer = 20
             Const vertSpacer As Integer = 2       'pixels between lines of text

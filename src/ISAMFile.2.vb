@@ -25,10 +25,6 @@ Partial Public Class ISAMFile
         Dim RBA As Int64
         Dim TmpInt As Integer
         Dim colNum As Integer
-        Dim keyBuff() As Byte
-        Dim RRN As Int64
-        Dim Key As ISAMKey
-        Dim LogNode As ISAMNode
         Dim sbuff() As Byte
 
         InitStatus(False)
@@ -691,7 +687,6 @@ Done:
 
         Dim sRRN As Int64
         Dim Msg As String
-        Dim logNode As ISAMNode
 
         ' InitStatus clears the status, so the RRN of the last read is saved first and reported
         ' again on success.

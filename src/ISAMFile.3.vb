@@ -681,13 +681,9 @@ CloseFiles:
         Dim newCmbKey() As Byte
         Dim holdCmbKey() As Byte
         Dim NewLineNum As Int64
-        Dim hKeyStr As String
-        Dim ndRBA As String
 
         Dim hKey As ISAMKey
         Dim hNode As ISAMNode
-
-        DValuDH = New DataHdrRec(ArrUBound(IndexDesc))
 
         newCmbKey = RowToKeyBuff(DataValue, IndexNum)
         holdCmbKey = RowToKeyBuff(_holdRow, IndexNum)
@@ -704,13 +700,10 @@ CloseFiles:
         ' then set each subsequent RRN
         NewLineNum = 1
         hKey = New ISAMKey(Me, IndexNum, holdCmbKey, 1)
-        hKeyStr = hKey.ToCharString
         hNode = Nothing
-        ndRBA = ""
         FindNodeLT(hKey, _root(IndexNum), hNode)
 
         If Not hNode Is Nothing Then
-            If Not hNode.KeyValue Is Nothing Then ndRBA = hNode.KeyValue.ToCharString
             V = CompKey(newCmbKey, hNode.KeyValue._keyBuff, -1, -1, IndexNum, IndexDesc, DataColDesc)
 
             If V = 2 Then
@@ -723,12 +716,9 @@ CloseFiles:
         End If
 
         hNode = Nothing
-        ndRBA = ""
         FindNodeGT(hKey, _root(IndexNum), hNode)
 
         If Not hNode Is Nothing Then
-            If Not hNode.KeyValue Is Nothing Then ndRBA = hNode.KeyValue.ToCharString
-
             V = CompKey(newCmbKey, hNode.KeyValue._keyBuff, -1, -1, IndexNum, IndexDesc, DataColDesc)
 
             If V = 1 Then

@@ -98,7 +98,7 @@ ErrorOut:
     End Function
 
     Private Sub IndexDescToBuff(ByRef oBuff() As Byte, ByRef oPos As Integer)
-        Dim x As Integer, i As Integer, j As Integer, inChr(0) As Byte, y As Integer
+        Dim x As Integer, i As Integer, inChr(0) As Byte, y As Integer
         If IndexDesc Is Nothing Then
             y = 0
             PutVal(y, oBuff, oPos)
@@ -127,7 +127,7 @@ ErrorOut:
     End Sub
 
     Private Sub BuffToIndexDesc(ByRef inBuff() As Byte, ByRef tPos As Integer)
-        Dim x As Integer, i As Integer, j As Integer, s As String, y As Integer
+        Dim x As Integer, i As Integer, s As String, y As Integer
 
         GetVal(inBuff, tPos, y)
         If y = 0 Then
@@ -157,7 +157,7 @@ ErrorOut:
 
     'Converts DataDesc to indexRec and colDesc arrays.
     Private Function DataRowToDesc(ByVal DataDesc As DataRow) As String
-        Dim i As Integer, a As Integer, b As Integer, s As String, j() As String
+        Dim i As Integer, a As Integer, s As String
         If DataDesc Is Nothing Then
             Return "Data row cannot be Nothing."
         End If
@@ -211,7 +211,7 @@ ErrorOut:
     Private Function IdxToDesc(ByVal IdxDesc As IdxDesc) As String
         'And this is ^why^ Blank Tables exist.
         Dim DataDesc As DataRow = _blankTable.NewRow
-        Dim i As Integer, a As Integer, ErrStr As String, ColNum As Integer, inChr() As Byte
+        Dim i As Integer, a As Integer, ErrStr As String, ColNum As Integer
 
         If IdxDesc.Idx Is Nothing Then
             IndexDesc = Nothing
@@ -280,9 +280,7 @@ ErrorOut:
 
     'Converts IndexRec arrays back to an Idx description.
     Private Function DescToIdx() As IdxDesc
-        'and this is ^why^ Blank Tables exist.
-        Dim Dr As DataRow = _blankTable.NewRow
-        Dim i As Integer, d As IdxDesc, a As Integer, Vari() As Byte
+        Dim i As Integer, d As IdxDesc, a As Integer
         If IndexDesc Is Nothing Then
             Return d
         End If
@@ -346,7 +344,7 @@ ErrorOut:
 
     'Maintenance subs.
     Private Sub SetStaticVars()
-        Dim i As Integer, y As Integer, tmp As Integer
+        Dim i As Integer, y As Integer
         _IV = System.Text.Encoding.ASCII.GetBytes(BlankPad(_HdrStc.AESIV, 32))
         _Key = System.Text.Encoding.ASCII.GetBytes(BlankPad(_HdrStc.AESKey, 32))
         If _HdrStc.Encr Then

@@ -250,7 +250,6 @@ Partial Public Class ISAMFile
     ''' </summary>
     Private Function SeqToKey(ByVal inNP As String, ByVal DataRBA As Long, ByVal IndexNum As Integer) As Object
         Dim tKey As Object = Nothing
-        Dim rtnVal As Object
         Dim tNode As ISAMNode
         Dim tDataHdr As DataHdrRec
         Do While tKey Is Nothing
@@ -293,7 +292,6 @@ Partial Public Class ISAMFile
         Dim rNode As ISAMNode
         Dim tKey As ISAMKey
         Dim rVal As Long
-        Dim rtnVal As Integer
 
         rVal = 1
 
@@ -327,8 +325,6 @@ Partial Public Class ISAMFile
         'Returns Node if found
         'Nothing if node doesn't exits
 
-        Dim rNode As ISAMNode
-
         If cNode.Sentinial Then
             'Node Not Found
             Return Nothing
@@ -359,20 +355,11 @@ Partial Public Class ISAMFile
         'Find smallest node that is greater than inKey
         'Nothing if node doesn't exits
 
-        Dim tKey As String
-        Dim rKey As String
-
         If cNode.Sentinial Then
             'Node Not Found
             Exit Sub
         End If
 
-        If inKey Is Nothing = False Then
-            tKey = inKey.ToCharString
-        End If
-        If cNode Is Nothing = False AndAlso cNode.KeyValue Is Nothing = False Then
-            rKey = cNode.KeyValue.ToCharString
-        End If
         If inKey Is Nothing OrElse cNode.KeyValue > inKey Then
             'cNode is GT than inKey
             If rNode Is Nothing Then
@@ -686,7 +673,6 @@ Exit_Function:
         Dim DHdr As DataHdrRec
         Dim retVal As String
         Dim rtnBool As Boolean
-        Dim tRRN As Long
         Dim tOnRec As Long
         Dim tRBA As Long
 

@@ -12,7 +12,6 @@ Partial Public Class ISAMFile
                                 ByVal inFL As String, ByVal IndexNum As Integer, _
                                 ByVal RecLock As ISAMRecLock, Optional ByVal inRRN As Long = -1)
         Dim DHdr As DataHdrRec
-        Dim RRN As Long
         Dim RBA As Long
 
         InitStatus()
@@ -196,7 +195,6 @@ UnlockExit:
     End Sub
 
     Private Function ResetFile() As String
-        Dim ctempar(7) As Byte
         Try
             ResetHdr()
         Catch ex As Exception

@@ -249,8 +249,6 @@ Partial Public Class ISAMFile
          _fs.Unlock(inOffset, inLen)
 
       Catch ex As Exception
-         Dim tstr As String
-         tstr = ""
       End Try
 
    End Sub
