@@ -10,20 +10,20 @@ Partial Public Class ISAMFile
         Dim ISAMKeyForm As FormKey
 
         If ISAMEdition = QUAVABEXEdition.Std Then
-            _status.ErrNum = 1
+            _status.ErrNum = ISAMErrNum.MiscErr
             _status.MiscErr = True
             _status.ErrStr = EdStdErrMeth("EditData")
             Exit Sub
         End If
 
         If _isOpen = False Then
-            _status.ErrNum = 1
+            _status.ErrNum = ISAMErrNum.MiscErr
             _status.MiscErr = True
             _status.ErrStr = "ISAMFile is not open"
             Exit Sub
         End If
         If _fileAccess <> ISAMAccess.ReadWrite Then
-            _status.ErrNum = 1
+            _status.ErrNum = ISAMErrNum.MiscErr
             _status.MiscErr = True
             _status.ErrStr = "ISAMFile is not opened for ReadWrite."
             Exit Sub

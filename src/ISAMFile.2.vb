@@ -29,25 +29,25 @@ Partial Public Class ISAMFile
 
         InitStatus(False)
         If Not _isOpen Then
-            _status.ErrNum = 1
+            _status.ErrNum = ISAMErrNum.MiscErr
             _status.MiscErr = True
             _status.ErrStr = "ISAMFile is not open"
         ElseIf _fileAccess <> ISAMAccess.ReadWrite Then
-            _status.ErrNum = 1
+            _status.ErrNum = ISAMErrNum.MiscErr
             _status.MiscErr = True
             _status.ErrStr = "ISAMFile is not opened for ReadWrite."
         Else
             Msg = CheckDataRow(DataValue) ' User defined datarow must container all data columns.
 
             If Msg <> "" Then
-                _status.ErrNum = 1
+                _status.ErrNum = ISAMErrNum.MiscErr
                 _status.MiscErr = True
                 _status.ErrStr = Msg
             Else
                 Msg = CheckDataRowVals(DataValue)
 
                 If Msg <> "" Then
-                    _status.ErrNum = 1
+                    _status.ErrNum = ISAMErrNum.MiscErr
                     _status.MiscErr = True
                     _status.ErrStr = Msg
                 Else
@@ -61,7 +61,7 @@ Partial Public Class ISAMFile
                     Msg = GetLockHdr()
 
                     If Msg <> "" Then
-                        _status.ErrNum = 1
+                        _status.ErrNum = ISAMErrNum.MiscErr
                         _status.MiscErr = True
                         _status.ErrStr = Msg
                     Else
@@ -71,7 +71,7 @@ Partial Public Class ISAMFile
                             ' refuses the add. With a limit of 100, the hundredth record is
                             ' accepted but not the hundred-and-first.
                             If _HdrDyn.NumRecs >= _maxStdrecs Then
-                                _status.ErrNum = 1
+                                _status.ErrNum = ISAMErrNum.MiscErr
                                 _status.MiscErr = True
                                 _status.ErrStr = EdStdErrFeat("Records > " & _maxStdrecs)
                                 GoTo Done
@@ -87,7 +87,7 @@ Partial Public Class ISAMFile
 
                             If Not _status.DupKeyIdx Is Nothing Then
                                 Msg = "Value will create a Duplicate key in index(s) " & BldDupKeyMsg() & "."
-                                _status.ErrNum = 2
+                                _status.ErrNum = ISAMErrNum.DupKey
                                 _status.DupKey = True
                                 _status.ErrStr = Msg
                                 GoTo Done
@@ -104,7 +104,7 @@ Partial Public Class ISAMFile
 
                             Catch caught As Exception
                                 Msg = "Error serializing data row:" & caught.Message
-                                _status.ErrNum = 1
+                                _status.ErrNum = ISAMErrNum.MiscErr
                                 _status.MiscErr = True
                                 _status.ErrStr = Msg
                                 GoTo Done
@@ -113,7 +113,7 @@ Partial Public Class ISAMFile
                             ' Insure that data will fit within a data record.
                             If TmpInt > _HdrStc.DataDataLen Then
                                 Msg = "Sum of lengths of data fields is greater than the maximum allowed."
-                                _status.ErrNum = 1
+                                _status.ErrNum = ISAMErrNum.MiscErr
                                 _status.MiscErr = True
                                 _status.ErrStr = Msg
                                 GoTo Done
@@ -129,7 +129,7 @@ Partial Public Class ISAMFile
                             For colNum = 0 To ArrUBound(_root)
                                 Msg = AddNode(DataValue, colNum, RBA)
                                 If Msg <> "" Then
-                                    _status.ErrNum = 1
+                                    _status.ErrNum = ISAMErrNum.MiscErr
                                     _status.MiscErr = True
                                     _status.ErrStr = "Error setting index " & IndexDesc(colNum).Name & ":" & Msg
                                     GoTo Done
@@ -139,7 +139,7 @@ Partial Public Class ISAMFile
                             Msg = FlushToDisk()
 
                             If Msg <> "" Then
-                                _status.ErrNum = 1
+                                _status.ErrNum = ISAMErrNum.MiscErr
                                 _status.MiscErr = True
                                 _status.ErrStr = Msg
                                 GoTo Done
@@ -152,7 +152,7 @@ Partial Public Class ISAMFile
                         Catch caught As Exception
                             ' Note that any error at this point would probably mean damage to file structure.
                             Msg = caught.Message
-                            _status.ErrNum = 1
+                            _status.ErrNum = ISAMErrNum.MiscErr
                             _status.MiscErr = True
                             _status.ErrStr = Msg
                             GoTo Done
@@ -188,24 +188,24 @@ Done:
 
         InitStatus(False)
         If Not _isOpen Then
-            _status.ErrNum = 1
+            _status.ErrNum = ISAMErrNum.MiscErr
             _status.MiscErr = True
             _status.ErrStr = "ISAMFile is not open"
         ElseIf _fileAccess <> ISAMAccess.ReadWrite Then
-            _status.ErrNum = 1
+            _status.ErrNum = ISAMErrNum.MiscErr
             _status.MiscErr = True
             _status.ErrStr = "ISAMFile is not opened for ReadWrite."
         ElseIf _dataLockRBA < 1 Then
             ' A value below 1 means no record is currently locked. Delete acts only on the record
             ' last read with a lock.
-            _status.ErrNum = 4
+            _status.ErrNum = ISAMErrNum.NoRecRead
             _status.NoRecRead = True
             _status.ErrStr = "You must Read/Lock a record prior to Delete."
         Else
             TmpStr = GetLockHdr()
 
             If TmpStr <> "" Then
-                _status.ErrNum = 1
+                _status.ErrNum = ISAMErrNum.MiscErr
                 _status.MiscErr = True
                 _status.ErrStr = TmpStr
             Else
@@ -252,7 +252,7 @@ Done:
                     End If
 
                     If TmpStr <> "" Then
-                        _status.ErrNum = 1
+                        _status.ErrNum = ISAMErrNum.MiscErr
                         _status.MiscErr = True
                         _status.ErrStr = TmpStr
                         GoTo Done
@@ -265,7 +265,7 @@ Done:
 
                 Catch caught As Exception
                     Msg = caught.Message
-                    _status.ErrNum = 1
+                    _status.ErrNum = ISAMErrNum.MiscErr
                     _status.MiscErr = True
                     _status.ErrStr = Msg
                     GoTo Done
@@ -316,20 +316,20 @@ Done:
         ' All key reads use the index currently chosen for ordering.
         ColIdx = _OindexNum
         If Not _isOpen Then
-            _status.ErrNum = 1
+            _status.ErrNum = ISAMErrNum.MiscErr
             _status.MiscErr = True
             _status.ErrStr = "ISAMFile is not open"
 
         ElseIf _OindexNum < 0 Then
             TmpStr = "File does not contain an Index."
-            _status.ErrNum = 1
+            _status.ErrNum = ISAMErrNum.MiscErr
             _status.MiscErr = True
             _status.ErrStr = TmpStr
 
         Else
             TmpStr = CheckDataRow(DataValue)
             If TmpStr <> "" Then
-                _status.ErrNum = 1
+                _status.ErrNum = ISAMErrNum.MiscErr
                 _status.MiscErr = True
                 _status.ErrStr = TmpStr
             Else
@@ -337,14 +337,14 @@ Done:
                 ' all null or all given.
                 TmpStr = CheckDataRowKeyNulls(DataValue, ColIdx)
                 If TmpStr <> "" Then
-                    _status.ErrNum = 1
+                    _status.ErrNum = ISAMErrNum.MiscErr
                     _status.MiscErr = True
                     _status.ErrStr = TmpStr
                 Else
                     ' Validate section of RecLock
                     TmpStr = SetRecLock(RecLock)
                     If TmpStr <> "" Then
-                        _status.ErrNum = 1
+                        _status.ErrNum = ISAMErrNum.MiscErr
                         _status.MiscErr = True
                         _status.ErrStr = TmpStr
 
@@ -364,7 +364,7 @@ Done:
                             ' Need to lock the file header rec while doing reads.
                             TmpStr = GetLockHdr()
                             If TmpStr <> "" Then
-                                _status.ErrNum = 1
+                                _status.ErrNum = ISAMErrNum.MiscErr
                                 _status.MiscErr = True
                                 _status.ErrStr = TmpStr
                                 GoTo Done
@@ -373,7 +373,7 @@ Done:
                             Try
                                 ' If there are no data recs, file is empty.
                                 If _HdrDyn.FData = -1 Then
-                                    _status.ErrNum = 5
+                                    _status.ErrNum = ISAMErrNum.NotFound
                                     _status.NotFound = True
                                     CurStatResult = True
                                     CurPos = "B"
@@ -390,7 +390,7 @@ Done:
 
                                     ' From here on out, failure to find node => return no node.
                                     If logNode Is Nothing Then
-                                        _status.ErrNum = 5
+                                        _status.ErrNum = ISAMErrNum.NotFound
                                         _status.NotFound = True
                                         _status.ErrStr = "Record not found."
                                         CurStatResult = True
@@ -422,7 +422,7 @@ Done:
                                         logNode = Nothing
                                         FindNodeGT(ltNode.KeyValue, Me(ColIdx), logNode)
                                         If logNode Is Nothing Then
-                                            _status.ErrNum = 5
+                                            _status.ErrNum = ISAMErrNum.NotFound
                                             _status.NotFound = True
                                             _status.ErrStr = "Record not found."
                                             CurStatResult = True
@@ -438,7 +438,7 @@ Done:
                                     ' Only an exact key match counts. A nonzero compare means the
                                     ' search landed on the next greater key.
                                     If tgtCompare <> 0 Then
-                                        _status.ErrNum = 5
+                                        _status.ErrNum = ISAMErrNum.NotFound
                                         _status.NotFound = True
                                         _status.ErrStr = "Record not found."
                                         CurStatResult = True
@@ -450,7 +450,7 @@ Done:
 
                             Catch caught As Exception
                                 TmpStr = caught.Message
-                                _status.ErrNum = 1
+                                _status.ErrNum = ISAMErrNum.MiscErr
                                 _status.MiscErr = True
                                 _status.ErrStr = TmpStr
                                 GoTo Done
@@ -475,7 +475,7 @@ Done:
                                 End If
                             Catch caught As Exception
                                 TmpStr = "Data lock error: " & caught.Message
-                                _status.ErrNum = 1
+                                _status.ErrNum = ISAMErrNum.MiscErr
                                 _status.MiscErr = True
                                 _status.ErrStr = TmpStr
                                 GoTo Done
@@ -487,7 +487,7 @@ Done:
                             ' seconds out, that is about ten attempts.
                             If DateTime.Compare(System.DateTime.Now, _DataLockExpTime) > 0 Then
                                 logNode = Nothing
-                                _status.ErrNum = 8
+                                _status.ErrNum = ISAMErrNum.ResourceLocked
                                 _status.ResourceLocked = True
                                 _status.ErrStr = TmpStr
                                 GoTo Done
@@ -502,7 +502,7 @@ Done:
                         If Not _hdrLocked Then
                             TmpStr = GetLockHdr()
                             If TmpStr <> "" Then
-                                _status.ErrNum = 1
+                                _status.ErrNum = ISAMErrNum.MiscErr
                                 _status.MiscErr = True
                                 _status.ErrStr = TmpStr
                                 GoTo Done
@@ -525,7 +525,7 @@ Done:
                         Catch caught As Exception
                             UnlockDataRec()
                             TmpStr = "Error retrieving data record:" & caught.Message
-                            _status.ErrNum = 1
+                            _status.ErrNum = ISAMErrNum.MiscErr
                             _status.MiscErr = True
                             _status.ErrStr = TmpStr
                             GoTo Done
@@ -598,7 +598,7 @@ Done:
         ' touched.
         If Me.ISAMEdition = QUAVABEXEdition.Std Then
             InitStatus(False)
-            _status.ErrNum = 1
+            _status.ErrNum = ISAMErrNum.MiscErr
             _status.MiscErr = True
             _status.ErrStr = EdStdErrMeth("GetNextSeq")
             Exit Sub
@@ -616,7 +616,7 @@ Done:
 
         If Me.ISAMEdition = QUAVABEXEdition.Std Then
             InitStatus(False)
-            _status.ErrNum = 1
+            _status.ErrNum = ISAMErrNum.MiscErr
             _status.MiscErr = True
             _status.ErrStr = EdStdErrMeth("GetPrevSeq")
             Exit Sub
@@ -634,7 +634,7 @@ Done:
 
         If Me.ISAMEdition = QUAVABEXEdition.Std Then
             InitStatus(False)
-            _status.ErrNum = 1
+            _status.ErrNum = ISAMErrNum.MiscErr
             _status.MiscErr = True
             _status.ErrStr = EdStdErrMeth("GetFirstSeq")
             Exit Sub
@@ -652,7 +652,7 @@ Done:
 
         If Me.ISAMEdition = QUAVABEXEdition.Std Then
             InitStatus(False)
-            _status.ErrNum = 1
+            _status.ErrNum = ISAMErrNum.MiscErr
             _status.MiscErr = True
             _status.ErrStr = EdStdErrMeth("GetLastSeq")
             Exit Sub
@@ -670,7 +670,7 @@ Done:
 
         If Me.ISAMEdition = QUAVABEXEdition.Std Then
             InitStatus(False)
-            _status.ErrNum = 1
+            _status.ErrNum = ISAMErrNum.MiscErr
             _status.MiscErr = True
             _status.ErrStr = EdStdErrMeth("GetRRN")
             Exit Sub
@@ -694,22 +694,22 @@ Done:
 
         InitStatus(False)
         If Not _isOpen Then
-            _status.ErrNum = 1
+            _status.ErrNum = ISAMErrNum.MiscErr
             _status.MiscErr = True
             _status.ErrStr = "ISAMFile is not open"
         ElseIf _fileAccess <> ISAMAccess.ReadWrite Then
-            _status.ErrNum = 1
+            _status.ErrNum = ISAMErrNum.MiscErr
             _status.MiscErr = True
             _status.ErrStr = "ISAMFile is not opened for ReadWrite."
         ElseIf _dataLockRBA < 1 Then
-            _status.ErrNum = 4
+            _status.ErrNum = ISAMErrNum.NoRecRead
             _status.NoRecRead = True
             _status.ErrStr = "You must Read/Lock a record prior to Release."
         Else
             Msg = GetLockHdr()
 
             If Msg <> "" Then
-                _status.ErrNum = 1
+                _status.ErrNum = ISAMErrNum.MiscErr
                 _status.MiscErr = True
                 _status.ErrStr = Msg
             Else
@@ -718,7 +718,7 @@ Done:
 
                 Catch caught As Exception
                     Msg = caught.Message
-                    _status.ErrNum = 1
+                    _status.ErrNum = ISAMErrNum.MiscErr
                     _status.MiscErr = True
                     _status.ErrStr = Msg
                     GoTo Done
@@ -750,38 +750,38 @@ Done:
 
         InitStatus(False)
         If Not _isOpen Then
-            _status.ErrNum = 1
+            _status.ErrNum = ISAMErrNum.MiscErr
             _status.MiscErr = True
             _status.ErrStr = "ISAMFile is not open"
         ElseIf _fileAccess <> ISAMAccess.ReadWrite Then
-            _status.ErrNum = 1
+            _status.ErrNum = ISAMErrNum.MiscErr
             _status.MiscErr = True
             _status.ErrStr = "ISAMFile is not opened for ReadWrite."
         Else
             Msg = CheckDataRow(DataValue)
 
             If Msg <> "" Then
-                _status.ErrNum = 1
+                _status.ErrNum = ISAMErrNum.MiscErr
                 _status.MiscErr = True
                 _status.ErrStr = Msg
             Else
                 Msg = CheckDataRowVals(DataValue)
 
                 If Msg <> "" Then
-                    _status.ErrNum = 1
+                    _status.ErrNum = ISAMErrNum.MiscErr
                     _status.MiscErr = True
                     _status.ErrStr = Msg
                 ElseIf _dataLockRBA < 1 Then
                     ' ReWrite acts only on a record currently held by a data lock; below 1 means
                     ' none is.
-                    _status.ErrNum = 4
+                    _status.ErrNum = ISAMErrNum.NoRecRead
                     _status.NoRecRead = True
                     _status.ErrStr = "You must Read/Lock a record prior to ReWrite."
                 Else
                     Msg = GetLockHdr()
 
                     If Msg <> "" Then
-                        _status.ErrNum = 1
+                        _status.ErrNum = ISAMErrNum.MiscErr
                         _status.MiscErr = True
                         _status.ErrStr = Msg
                     Else
@@ -793,7 +793,7 @@ Done:
 
                             If Not _status.DupKeyIdx Is Nothing Then
                                 Msg = "Value will create a Duplicate key in index(s) " & BldDupKeyMsg() & "."
-                                _status.ErrNum = 2
+                                _status.ErrNum = ISAMErrNum.DupKey
                                 _status.DupKey = True
                                 _status.ErrStr = Msg
                                 GoTo Done
@@ -804,7 +804,7 @@ Done:
                             Msg = PutDataValue(DataValue, _dataLockRBA)
 
                             If Msg <> "" Then
-                                _status.ErrNum = 1
+                                _status.ErrNum = ISAMErrNum.MiscErr
                                 _status.MiscErr = True
                                 _status.ErrStr = Msg
                                 GoTo Done
@@ -818,7 +818,7 @@ Done:
                             Msg = FlushToDisk()
 
                             If Msg <> "" Then
-                                _status.ErrNum = 1
+                                _status.ErrNum = ISAMErrNum.MiscErr
                                 _status.MiscErr = True
                                 _status.ErrStr = Msg
                                 GoTo Done
@@ -830,7 +830,7 @@ Done:
 
                         Catch caught As Exception
                             Msg = caught.Message
-                            _status.ErrNum = 1
+                            _status.ErrNum = ISAMErrNum.MiscErr
                             _status.MiscErr = True
                             _status.ErrStr = Msg
                             GoTo Done
@@ -862,11 +862,11 @@ Done:
 
         InitStatus(False)
         If Not _isOpen Then
-            _status.ErrNum = 1
+            _status.ErrNum = ISAMErrNum.MiscErr
             _status.MiscErr = True
             _status.ErrStr = "ISAMFile is not open"
         ElseIf Me.ISAMEdition = QUAVABEXEdition.Std Then
-            _status.ErrNum = 1
+            _status.ErrNum = ISAMErrNum.MiscErr
             _status.MiscErr = True
             _status.ErrStr = EdStdErrMeth("SetFilePos")
         ElseIf BeginEnd = ISAMBE.BOF Then
@@ -894,19 +894,19 @@ Done:
         InitStatus(False)
         ' In this overload the edition check comes before the open check.
         If Me.ISAMEdition = QUAVABEXEdition.Std Then
-            _status.ErrNum = 1
+            _status.ErrNum = ISAMErrNum.MiscErr
             _status.MiscErr = True
             _status.ErrStr = EdStdErrMeth("SetFilePos")
             Exit Sub
         End If
 
         If Not _isOpen Then
-            _status.ErrNum = 1
+            _status.ErrNum = ISAMErrNum.MiscErr
             _status.MiscErr = True
             _status.ErrStr = "ISAMFile is not open"
         ElseIf _OindexNum < 0 Then
             TmpStr = "File does not contain an Index."
-            _status.ErrNum = 1
+            _status.ErrNum = ISAMErrNum.MiscErr
             _status.MiscErr = True
             _status.ErrStr = TmpStr
 
@@ -928,7 +928,7 @@ Done:
                     ' Need to lock the file header rec while doing reads.
                     TmpStr = GetLockHdr()
                     If TmpStr <> "" Then
-                        _status.ErrNum = 1
+                        _status.ErrNum = ISAMErrNum.MiscErr
                         _status.MiscErr = True
                         _status.ErrStr = TmpStr
 
@@ -955,7 +955,7 @@ Done:
 
                         Catch caught As Exception
                             TmpStr = caught.Message
-                            _status.ErrNum = 1
+                            _status.ErrNum = ISAMErrNum.MiscErr
                             _status.MiscErr = True
                             _status.ErrStr = TmpStr
                             GoTo Done

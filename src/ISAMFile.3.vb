@@ -21,7 +21,7 @@ Partial Public Class ISAMFile
         InitStatus(False)
 
         If ISAMEdition = QUAVABEXEdition.Std Then
-            _status.ErrNum = 1
+            _status.ErrNum = ISAMErrNum.MiscErr
             _status.MiscErr = True
             _status.ErrStr = "Errors detected."
             AddRtnStr(EdStdErrMeth("Verify"))
@@ -29,7 +29,7 @@ Partial Public Class ISAMFile
         End If
 
         If Not _isOpen Then
-            _status.ErrNum = 1
+            _status.ErrNum = ISAMErrNum.MiscErr
             _status.MiscErr = True
             _status.ErrStr = "Errors detected."
             AddRtnStr("ISAMFile must be open.")
@@ -39,7 +39,7 @@ Partial Public Class ISAMFile
         ' Only runs when no other handle shares the file, so the chains cannot change while
         ' they are being walked.
         If _fileShare <> ISAMShare.None Then
-            _status.ErrNum = 1
+            _status.ErrNum = ISAMErrNum.MiscErr
             _status.MiscErr = True
             _status.ErrStr = "Errors detected."
             AddRtnStr("File sharing must be None.")
@@ -167,7 +167,7 @@ Done:
         InitStatus(False)
 
         If ISAMEdition = QUAVABEXEdition.Std Then
-            _status.ErrNum = 1
+            _status.ErrNum = ISAMErrNum.MiscErr
             _status.MiscErr = True
             _status.ErrStr = "Errors detected."
             AddRtnStr(EdStdErrMeth("Reorg"))
@@ -177,7 +177,7 @@ Done:
         ' Reorg opens the file itself with exclusive access, so this instance must not already
         ' hold it.
         If _isOpen Then
-            _status.ErrNum = 1
+            _status.ErrNum = ISAMErrNum.MiscErr
             _status.MiscErr = True
             _status.ErrStr = "Errors detected."
             AddRtnStr("ISAMFile cannot be open.")
@@ -189,15 +189,15 @@ Done:
             ' A sharing conflict is reported as ResourceLocked (ErrNum 8) so callers can tell
             ' it apart from other open failures.
             _fs = New FileStream(_fileName, FileMode.Open, FileAccess.ReadWrite, FileShare.None, 4096)
-        Catch ex As IOException When Err.LastDllError = 32
+        Catch ex As IOException When Err.LastDllError = ERROR_SHARING_VIOLATION
             AddRtnStr(ex.Message)
-            _status.ErrNum = 8
+            _status.ErrNum = ISAMErrNum.ResourceLocked
             _status.ResourceLocked = True
             _status.ErrStr = "Errors detected."
             Return _rtnStr
         Catch ex As Exception
             AddRtnStr(ex.Message)
-            _status.ErrNum = 1
+            _status.ErrNum = ISAMErrNum.MiscErr
             _status.MiscErr = True
             _status.ErrStr = "Errors detected."
             Return _rtnStr
@@ -215,7 +215,7 @@ Done:
         If _dtaRelease < _prevUpdRel Then
             Msg = "File creation release (" & _dtaRelease & ") is older than the oldest supported release (01000000)."
             AddRtnStr(Msg)
-            _status.ErrNum = 1
+            _status.ErrNum = ISAMErrNum.MiscErr
             _status.MiscErr = True
             _status.ErrStr = "Errors detected."
             GoTo CloseFiles
@@ -224,7 +224,7 @@ Done:
         Msg = ReadHdrStc()
         If Msg <> "" Then
             AddRtnStr(Msg)
-            _status.ErrNum = 1
+            _status.ErrNum = ISAMErrNum.MiscErr
             _status.MiscErr = True
             _status.ErrStr = "Errors detected."
             GoTo CloseFiles
@@ -233,7 +233,7 @@ Done:
         Msg = ReadHdrDyn()
         If Msg <> "" Then
             AddRtnStr(Msg)
-            _status.ErrNum = 1
+            _status.ErrNum = ISAMErrNum.MiscErr
             _status.MiscErr = True
             _status.ErrStr = "Errors detected."
             GoTo CloseFiles
@@ -242,7 +242,7 @@ Done:
         Msg = BldBlankTable()
         If Msg <> "" Then
             AddRtnStr(Msg)
-            _status.ErrNum = 1
+            _status.ErrNum = ISAMErrNum.MiscErr
             _status.MiscErr = True
             _status.ErrStr = "Errors detected."
             GoTo CloseFiles
@@ -274,7 +274,7 @@ Done:
         ' columns and indexes.
         NewFile.Create(TempName, _blankTable.NewRow, DescToIdx(), Attrs, False)
         If Not NewFile.Status.OK Then
-            _status.ErrNum = 1
+            _status.ErrNum = ISAMErrNum.MiscErr
             _status.MiscErr = True
             _status.ErrStr = "Errors detected."
             AddRtnStr(NewFile.Status.ErrStr)
@@ -283,7 +283,7 @@ Done:
 
         NewFile.Open(TempName, ISAMAccess.ReadWrite, ISAMShare.None, _password, "")
         If Not NewFile.Status.OK Then
-            _status.ErrNum = 1
+            _status.ErrNum = ISAMErrNum.MiscErr
             _status.MiscErr = True
             _status.ErrStr = "Errors detected."
             AddRtnStr(NewFile.Status.ErrStr)
@@ -304,7 +304,7 @@ Done:
             Loop
         Catch ex As Exception
             AddRtnStr(ex.Message)
-            _status.ErrNum = 1
+            _status.ErrNum = ISAMErrNum.MiscErr
             _status.MiscErr = True
             _status.ErrStr = "Errors detected."
             GoTo CloseFiles
@@ -349,7 +349,7 @@ CloseFiles:
         InitStatus(False)
 
         If ISAMEdition = QUAVABEXEdition.Std Then
-            _status.ErrNum = 1
+            _status.ErrNum = ISAMErrNum.MiscErr
             _status.MiscErr = True
             _status.ErrStr = EdStdErrMeth("Clear")
             Exit Sub
@@ -358,7 +358,7 @@ CloseFiles:
         ' Clearing rewrites the whole file, so it needs write access and no other handle
         ' sharing it.
         If Not _isOpen OrElse (_fileAccess <> ISAMAccess.ReadWrite Or _fileShare <> ISAMShare.None) Then
-            _status.ErrNum = 1
+            _status.ErrNum = ISAMErrNum.MiscErr
             _status.MiscErr = True
             _status.ErrStr = "ISAMFile must be open for access ReadWrite, share None."
             Exit Sub
@@ -366,7 +366,7 @@ CloseFiles:
 
         Msg = ResetFile()
         If Msg <> "" Then
-            _status.ErrNum = 1
+            _status.ErrNum = ISAMErrNum.MiscErr
             _status.MiscErr = True
             _status.ErrStr = "Error resetting file:" & Msg
         Else
@@ -487,14 +487,14 @@ CloseFiles:
         InitStatus(False)
 
         If Not _isOpen Then
-            _status.ErrNum = 1
+            _status.ErrNum = ISAMErrNum.MiscErr
             _status.MiscErr = True
             _status.ErrStr = "ISAMFile is not open"
             Return Nothing
         End If
 
         If _blankTable Is Nothing Then
-            _status.ErrNum = 1
+            _status.ErrNum = ISAMErrNum.MiscErr
             _status.MiscErr = True
             _status.ErrStr = "Table Description is not set."
             Return Nothing
@@ -510,14 +510,14 @@ CloseFiles:
 
         InitStatus(False)
         If Not _isOpen Then
-            _status.ErrNum = 1
+            _status.ErrNum = ISAMErrNum.MiscErr
             _status.MiscErr = True
             _status.ErrStr = "ISAMFile is not open"
             Return Nothing
         End If
 
         If _blankTable Is Nothing Then
-            _status.ErrNum = 1
+            _status.ErrNum = ISAMErrNum.MiscErr
             _status.MiscErr = True
             _status.ErrStr = "Table Description is not set."
             Return Nothing
@@ -536,7 +536,7 @@ CloseFiles:
         Dim Msg As String
 
         If Not _isOpen Then
-            _status.ErrNum = 1
+            _status.ErrNum = ISAMErrNum.MiscErr
             _status.MiscErr = True
             _status.ErrStr = "ISAMFile is not open"
             Return Nothing
@@ -545,7 +545,7 @@ CloseFiles:
         ' A negative _OindexNum means the file has no index, so there is no root to return.
         If _OindexNum < 0 Then
             Msg = "File does not contain an Index."
-            _status.ErrNum = 1
+            _status.ErrNum = ISAMErrNum.MiscErr
             _status.MiscErr = True
             _status.ErrStr = Msg
             Return Nothing
@@ -664,7 +664,7 @@ CloseFiles:
         If _HdrStc.Encr Then
 
             ' check the length (+32)
-            If SerDataLen > _HdrStc.DataDataLen - 32 Then Return "Serialized data is too long (" & SerDataLen & ")"
+            If SerDataLen > _HdrStc.DataDataLen - _encrAddl Then Return "Serialized data is too long (" & SerDataLen & ")"
             EncrRec(srcDataValue, SerDataLen)
         End If
 
@@ -752,11 +752,11 @@ ReplaceKey:
         Select Case inPos
 
             Case "B"
-                _lastRRN = -2 'start of file
+                _lastRRN = _rrnBOF 'start of file
             Case "E"
                 _lastRRN = _rrnEOF   'EOF
             Case "N", ""
-                _lastRRN = -1
+                _lastRRN = _nullRRN
             Case Else
                 Throw New Exception("Invalid ResetCur invalue:" & inPos)
         End Select

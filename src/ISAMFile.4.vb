@@ -64,7 +64,7 @@ Partial Public Class ISAMFile
                 Next i
             End If
 
-            _HdrDynOffset = 8 + _HdrStc.HdrStcLen  'Calculate offset of HdrDyn
+            _HdrDynOffset = _HdrStcOff + _HdrStc.HdrStcLen  'Calculate offset of HdrDyn
             _HdrDyn.NumRecs = 0
             _HdrDyn.LastRRN = 0
             _HdrDyn.RRNRootRBA = -1

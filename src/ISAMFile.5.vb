@@ -55,13 +55,13 @@ Partial Public Class ISAMFile
         If iShare = IO.FileShare.None Then
           iBuffSize = 4096 ' Set to default when not known ahead of time.
         Else
-          iBuffSize = 8
+          iBuffSize = _fsBuffSize
         End If
 
         _fs = New IO.FileStream(_fileName, IO.FileMode.Open, iAccess, iShare, iBuffSize)
         ' Only error 32 is retried; any other open failure returns at once.
         Exit Do
-      Catch ex As System.IO.IOException When (ex.HResult And &HFFFF) = &H20
+      Catch ex As System.IO.IOException When (ex.HResult And &HFFFF) = ERROR_SHARING_VIOLATION
         ' 32 - Another process has exclusive access to this file
         If Date.Now > WaitStop Then
           _status.ErrNum = ISAMErrNum.ResourceLocked

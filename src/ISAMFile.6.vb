@@ -508,7 +508,7 @@ Partial Public Class ISAMFile
                             End Select
 
                             'Check for valid Last RRN
-                            If (_lastRRN <> -1) And (_lastRRN <> -2) And (_lastRRN <> _rrnEOF) Then
+                            If (_lastRRN <> _nullRRN) And (_lastRRN <> _rrnBOF) And (_lastRRN <> _rrnEOF) Then
                                 tRRN = GetRRNSegRBA(_lastRRN)
                                 tKey = SeqToKey(inNP, tRRN, IndexNum)
                                 If tKey Is Nothing Then
@@ -541,7 +541,7 @@ Partial Public Class ISAMFile
                             End Select
 
                             'Check for valid Last RRN
-                            If (_lastRRN <> -1) And (_lastRRN <> -2) And (_lastRRN <> _rrnEOF) Then
+                            If (_lastRRN <> _nullRRN) And (_lastRRN <> _rrnBOF) And (_lastRRN <> _rrnEOF) Then
                                 tRRN = GetRRNSegRBA(_lastRRN)
                                 tKey = SeqToKey(inNP, tRRN, IndexNum)
                                 If tKey Is Nothing Then
@@ -743,7 +743,7 @@ Exit_Function:
                         DHdr = ReadDataHdr(tRBA)
                         tOnRec = DHdr.RRN
                     End If
-                ElseIf tOnRec = -2 Then     'Begining of File
+                ElseIf tOnRec = _rrnBOF Then     'Begining of File
                     If inNP = "P" Then
                         '   At begining  and Requested previous
                         _status.ErrNum = ISAMErrNum.EOF
@@ -756,7 +756,7 @@ Exit_Function:
                         DHdr = ReadDataHdr(tRBA)
                         tOnRec = DHdr.RRN
                     End If
-                ElseIf tOnRec = -1 Then     'Not Set
+                ElseIf tOnRec = _nullRRN Then     'Not Set
                     ResetCur("N")
                     _status.ErrNum = ISAMErrNum.PosLost
                     _status.PosNotSet = True

@@ -17,7 +17,7 @@ Partial Public Class ISAMFile
         InitStatus()
 
         If Not _isOpen Then
-            _status.ErrNum = 1
+            _status.ErrNum = ISAMErrNum.MiscErr
             _status.MiscErr = True
             _status.ErrStr = "ISAMFile is not open"
             Exit Sub
@@ -25,14 +25,14 @@ Partial Public Class ISAMFile
         Dim RetMsg As String
         RetMsg = CheckDataRow(DataValue)
         If RetMsg <> "" Then
-            _status.ErrNum = 1
+            _status.ErrNum = ISAMErrNum.MiscErr
             _status.MiscErr = True
             _status.ErrStr = RetMsg
             Exit Sub
         End If
         RetMsg = SetRecLock(RecLock)
         If RetMsg <> "" Then
-            _status.ErrNum = 1
+            _status.ErrNum = ISAMErrNum.MiscErr
             _status.MiscErr = True
             _status.ErrStr = RetMsg
             Exit Sub
@@ -45,7 +45,7 @@ Partial Public Class ISAMFile
         Do
             RetMsg = GetLockHdr()
             If RetMsg <> "" Then
-                _status.ErrNum = 1
+                _status.ErrNum = ISAMErrNum.MiscErr
                 _status.MiscErr = True
                 _status.ErrStr = RetMsg
                 GoTo UnlockExit
@@ -71,7 +71,7 @@ Partial Public Class ISAMFile
                 DHdr = ReadDataHdr(RBA)
             Catch ex As Exception
                 RetMsg = ex.Message
-                _status.ErrNum = 1
+                _status.ErrNum = ISAMErrNum.MiscErr
                 _status.MiscErr = True
                 _status.ErrStr = RetMsg
                 GoTo UnlockExit
@@ -83,7 +83,7 @@ Partial Public Class ISAMFile
                 RecLocked = LockDataRec(RBA)
             Catch ex As Exception
                 RetMsg = "Data lock error: " & ex.Message
-                _status.ErrNum = 1
+                _status.ErrNum = ISAMErrNum.MiscErr
                 _status.MiscErr = True
                 _status.ErrStr = RetMsg
                 GoTo UnlockExit
@@ -93,7 +93,7 @@ Partial Public Class ISAMFile
             Else 'already locked
                 If Date.Now > _DataLockExpTime Then
                     RetMsg = "Cannot lock data record."
-                    _status.ErrNum = 8
+                    _status.ErrNum = ISAMErrNum.ResourceLocked
                     _status.ResourceLocked = True
                     _status.ErrStr = RetMsg
                     GoTo UnlockExit
@@ -105,7 +105,7 @@ Partial Public Class ISAMFile
         If Not _hdrLocked Then
             RetMsg = GetLockHdr()
             If RetMsg <> "" Then
-                _status.ErrNum = 1
+                _status.ErrNum = ISAMErrNum.MiscErr
                 _status.MiscErr = True
                 _status.ErrStr = RetMsg
                 GoTo UnlockExit
@@ -119,7 +119,7 @@ Partial Public Class ISAMFile
         Catch ex As Exception
             UnlockDataRec()
             RetMsg = ex.Message
-            _status.ErrNum = 1
+            _status.ErrNum = ISAMErrNum.MiscErr
             _status.MiscErr = True
             _status.ErrStr = RetMsg
             GoTo UnlockExit
@@ -270,7 +270,7 @@ UnlockExit:
         _status.PosLost = False
         _status.PosNotSet = False
         _status.ResourceLocked = False
-        _status.ErrNum = 0
+        _status.ErrNum = ISAMErrNum.OK
         _status.ErrStr = ""
         _status.RRN = -1
         _status.DupKeyIdx = Nothing
@@ -536,7 +536,7 @@ UnlockExit:
         Try
             If _fs.Length < 8 Then Return "File is too short."
             'Read the HdrStc Length
-            _fs.Seek(8, SeekOrigin.Begin)
+            _fs.Seek(_HdrStcOff, SeekOrigin.Begin)
             Dim LenBuff(3) As Byte
             BytesRead = _fs.Read(LenBuff, 0, LenBuff.Length)
             If BytesRead <> LenBuff.Length Then Return "File is too short."
@@ -545,10 +545,10 @@ UnlockExit:
             Catch ex As Exception
                 Return "HeaderLen error:" & ex.Message
             End Try
-            _HdrDynOffset = 8 + _HdrStc.HdrStcLen
+            _HdrDynOffset = _HdrStcOff + _HdrStc.HdrStcLen
             ReDim b(_HdrStc.HdrStcLen - 1)
 
-            _fs.Seek(8, SeekOrigin.Begin)
+            _fs.Seek(_HdrStcOff, SeekOrigin.Begin)
             BytesRead = _fs.Read(b, 0, b.Length)
             If BytesRead <> b.Length Then Return "File is too short."
             Offset = 4

@@ -197,7 +197,7 @@ Partial Public Class ISAMFile
             If AdjustBuffSize(LclPos) <> _HdrStc.HdrStcLen Then Return "Static Header write length invalid (" & CStr(LclPos) & "/" & CStr(_HdrStc.HdrStcLen) & ")"
 
             ' Bytes 0 to 7 of the file are not part of this header and are left untouched.
-            _fs.Seek(8, SeekOrigin.Begin)                                     'This goes after the first 8 bytes of the file
+            _fs.Seek(_HdrStcOff, SeekOrigin.Begin)                                     'This goes after the first 8 bytes of the file
             _fs.Write(VarBuff, 0, VarBuff.Length)                             'Rewrite the header
             _fs.Flush()                                                       'Write to disk
 

@@ -161,7 +161,7 @@ Partial Public Class ISAMFile
    ''' </summary>
    Private Function LockHdr() As Boolean
       'lock all bytes in hdr if offset 0 and length of hdr blocks
-      Return LockArea(0, 0 + 8, _LockWaitInt, -1)
+      Return LockArea(_HdrLockOffset, _HdrLockLen, _LockWaitInt, _HdrLockTimeOut)
    End Function
 
    Private Function LockDataRec(ByVal inRBA As Long) As Boolean
@@ -187,7 +187,7 @@ Partial Public Class ISAMFile
    End Function
 
    Private Sub UnlockHdr()
-      UnlockArea(0, 0 + 8)
+      UnlockArea(_HdrLockOffset, _HdrLockLen)
       _hdrLocked = False
    End Sub
 
@@ -308,7 +308,7 @@ Partial Public Class ISAMFile
       rtn += 1                                                                        'Color (byte)
 
       If _HdrStc.Encr Then
-         rtn += 32
+         rtn += _encrAddl
       End If
 
       rtn = AdjustBuffSize(rtn)
@@ -422,7 +422,7 @@ Partial Public Class ISAMFile
 
       ' Encrypted files reserve 32 more bytes per record and per index node.
       If _HdrStc.Encr Then
-         rtn += 32
+         rtn += _encrAddl
       End If
 
       rtn = AdjustBuffSize(rtn)

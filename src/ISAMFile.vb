@@ -271,7 +271,7 @@ Partial Public Class ISAMFile
       Dim objVer As Version = Nothing
       InitStatus(False)
       If Not _isOpen Then
-        _status.ErrNum = 1
+        _status.ErrNum = ISAMErrNum.MiscErr
         _status.MiscErr = True
         _status.ErrStr = "ISAMFile is not open"
         Return Nothing
@@ -281,7 +281,7 @@ Partial Public Class ISAMFile
         Try
           objVer = New Version(_HdrStc.AppRelease)
         Catch ex As Exception
-          _status.ErrNum = 1
+          _status.ErrNum = ISAMErrNum.MiscErr
           _status.MiscErr = True
           _status.ErrStr = "Error retrieving app version:" & ex.Message
           Return Nothing
@@ -471,14 +471,14 @@ Partial Public Class ISAMFile
     Try
       InitStatus(False)
       If _isOpen Then
-        _status.ErrNum = 1
+        _status.ErrNum = ISAMErrNum.MiscErr
         _status.MiscErr = True
         _status.ErrStr = "ISAMFile cannot be open"
         Exit Sub
       End If
       If File.Exists(FileName) Then
         If Not OverWrite Then
-          _status.ErrNum = 1
+          _status.ErrNum = ISAMErrNum.MiscErr
           _status.MiscErr = True
           _status.ErrStr = "File " & FileName & " already exists."
           Exit Sub
@@ -489,21 +489,21 @@ Partial Public Class ISAMFile
       ' all passed. Any failure before the FileStream is built leaves the disk as it was.
       errMsg = DataRowToDesc(TemplateRow)
       If errMsg <> "" Then
-        _status.ErrNum = 1
+        _status.ErrNum = ISAMErrNum.MiscErr
         _status.MiscErr = True
         _status.ErrStr = errMsg
         Exit Sub
       End If
       errMsg = BldBlankTable()
       If errMsg <> "" Then
-        _status.ErrNum = 1
+        _status.ErrNum = ISAMErrNum.MiscErr
         _status.MiscErr = True
         _status.ErrStr = errMsg
         Exit Sub
       End If
       errMsg = IdxToDesc(IdxDesc)
       If errMsg <> "" Then
-        _status.ErrNum = 1
+        _status.ErrNum = ISAMErrNum.MiscErr
         _status.MiscErr = True
         _status.ErrStr = errMsg
         Exit Sub
@@ -513,7 +513,7 @@ Partial Public Class ISAMFile
       Select Case ISAMEdition
         Case QUAVABEXEdition.Std
           If Attrs.AppRelease IsNot Nothing Then
-            _status.ErrNum = 1
+            _status.ErrNum = ISAMErrNum.MiscErr
             _status.MiscErr = True
             _status.ErrStr = EdStdErrParm("AppRelease")
             Exit Sub
@@ -524,7 +524,7 @@ Partial Public Class ISAMFile
             Try
               appRel = Attrs.AppRelease.ToString
             Catch ex As Exception
-              _status.ErrNum = 1
+              _status.ErrNum = ISAMErrNum.MiscErr
               _status.MiscErr = True
               _status.ErrStr = "Version error:" & ex.Message
               Exit Sub
@@ -534,7 +534,7 @@ Partial Public Class ISAMFile
       ' Encryption is refused in the Std edition before the disk file is created.
       If ISAMEdition = QUAVABEXEdition.Std Then
         If Attrs.Encryption Then
-          _status.ErrNum = 1
+          _status.ErrNum = ISAMErrNum.MiscErr
           _status.MiscErr = True
           _status.ErrStr = EdStdErrParm("Encryption")
           Exit Sub
@@ -548,7 +548,7 @@ Partial Public Class ISAMFile
         ResetHdr()
       Catch ex As Exception
         errMsg = "Error creating disk file: " & ex.Message
-        _status.ErrNum = 1
+        _status.ErrNum = ISAMErrNum.MiscErr
         _status.MiscErr = True
         _status.ErrStr = errMsg
         ' Leaves the Try so that any stream already built is closed.
@@ -562,7 +562,7 @@ Partial Public Class ISAMFile
       End If
       errMsg = InitFileHeader(Attrs.Encryption, Attrs.AESIV, Attrs.AESKey, Attrs.TableName, Attrs.MaxLenErr, Attrs.AppRelease, rrnSegSize)
       If errMsg <> "" Then
-        _status.ErrNum = 1
+        _status.ErrNum = ISAMErrNum.MiscErr
         _status.MiscErr = True
         _status.ErrStr = errMsg
         ' Leaves the Try but still falls through to CloseFile.
@@ -574,7 +574,7 @@ Partial Public Class ISAMFile
       _status.OK = True
     Catch ex As Exception
       errMsg = ex.Message
-      _status.ErrNum = 1
+      _status.ErrNum = ISAMErrNum.MiscErr
       _status.MiscErr = True
       _status.ErrStr = errMsg
     End Try
@@ -600,7 +600,7 @@ CloseFile:
     Dim idxNum As Integer
     Dim errMsg As String
     If _isOpen Then
-      _status.ErrNum = 1
+      _status.ErrNum = ISAMErrNum.MiscErr
       _status.MiscErr = True
       _status.ErrStr = "ISAMFile is already open."
       Exit Sub
@@ -609,7 +609,7 @@ CloseFile:
     ' In the Pro edition the password is checked before anything about the file is examined.
     If ISAMEdition = QUAVABEXEdition.Pro Then
       If Not ChkPW(_password) Then
-        _status.ErrNum = 1
+        _status.ErrNum = ISAMErrNum.MiscErr
         _status.MiscErr = True
         _status.ErrStr = "Your IXTADOR password has expired."
         Exit Sub
@@ -620,14 +620,14 @@ CloseFile:
     ' trimming.
     If ISAMEdition = QUAVABEXEdition.Std Then
       If IndexName <> "" Then
-        _status.ErrNum = 1
+        _status.ErrNum = ISAMErrNum.MiscErr
         _status.MiscErr = True
         _status.ErrStr = EdStdErrParm("Index")
         Exit Sub
       End If
     End If
     If Not File.Exists(FileName) Then
-      _status.ErrNum = 1
+      _status.ErrNum = ISAMErrNum.MiscErr
       _status.MiscErr = True
       _status.ErrStr = "File " & FileName & " not found."
       Exit Sub
@@ -704,7 +704,7 @@ CloseFile:
         End Try
         _isOpen = False
       End If
-      _status.ErrNum = 1
+      _status.ErrNum = ISAMErrNum.MiscErr
       _status.MiscErr = True
       _status.ErrStr = errMsg
     End If
@@ -729,7 +729,7 @@ CloseFile:
     End If
     _status.OK = True
     If errMsg <> "" Then
-      _status.ErrNum = 1
+      _status.ErrNum = ISAMErrNum.MiscErr
       _status.MiscErr = True
       _status.ErrStr = errMsg
     End If

@@ -529,7 +529,7 @@ Public Class ISAMNode
             Dim tmpNode As New ISAMNode
             tmpNode.Sentinial = True
             tmpNode.Parent = Me
-            tmpNode.Color = 0
+            tmpNode.Color = ISAMFile._black
             Return tmpNode
         Else
             ' -1 as the start position gives SwapIn no slot hint for a node not yet held by this
