@@ -25,13 +25,13 @@ Partial Public Class ISAMFile
     Dim v1BoolNull, v2BoolNull As Boolean
     Dim v1ByteArray(), v2ByteArray() As Byte
     Dim CompRtn As Integer
-    Dim ColNum As Integer
+    Dim FldNum As Integer
 
     Cols = IndexDesc(IndexNum).IndexFld
 
     ' ODp1 and ODp2 start at 0 and must move past each field as it is read, so the columns are
     ' read strictly in index order.
-    For ColNum = 0 To Cols.Length - 1
+    For FldNum = 0 To Cols.Length - 1
       ' Each column starts with a null flag. A null column has no value bytes after it, so when
       ' both flags are null there is nothing more to skip.
       GetVal(k1, ODp1, v1BoolNull)
@@ -41,56 +41,56 @@ Partial Public Class ISAMFile
         'if both null, then they are the same, go on with the next column
       ElseIf v1BoolNull Then
         'if v1 is null and v2 is not null, return a value to make v1 < v2
-        If Cols(ColNum).AscDsc = EAD.A Then
+        If Cols(FldNum).AscDsc = EAD.A Then
           Return 2
         Else
           Return 1
         End If
       ElseIf v2BoolNull Then
         'if v2 is null and v1 is not null, return a value to make v1 > v2
-        If Cols(ColNum).AscDsc = EAD.A Then
+        If Cols(FldNum).AscDsc = EAD.A Then
           Return 1
         Else
           Return 2
         End If
       Else
-        Select Case DataColDesc(Cols(ColNum).ColNum).DataTypeName
+        Select Case DataColDesc(Cols(FldNum).ColNum).DataTypeName
           Case tnByte
             GetVal(k1, ODp1, v1Byte)
             GetVal(k2, ODp2, v2Byte)
-            CompRtn = CompAD(Cols(ColNum).AscDsc, v1Byte, v2Byte)
+            CompRtn = CompAD(Cols(FldNum).AscDsc, v1Byte, v2Byte)
           Case tnInt16, tnShort
             GetVal(k1, ODp1, v1Int16)
             GetVal(k2, ODp2, v2Int16)
-            CompRtn = CompAD(Cols(ColNum).AscDsc, v1Int16, v2Int16)
+            CompRtn = CompAD(Cols(FldNum).AscDsc, v1Int16, v2Int16)
           Case tnInt32, tnInteger
             GetVal(k1, ODp1, v1Int32)
             GetVal(k2, ODp2, v2Int32)
-            CompRtn = CompAD(Cols(ColNum).AscDsc, v1Int32, v2Int32)
+            CompRtn = CompAD(Cols(FldNum).AscDsc, v1Int32, v2Int32)
           Case tnInt64, tnLong
             GetVal(k1, ODp1, v1Int64)
             GetVal(k2, ODp2, v2Int64)
-            CompRtn = CompAD(Cols(ColNum).AscDsc, v1Int64, v2Int64)
+            CompRtn = CompAD(Cols(FldNum).AscDsc, v1Int64, v2Int64)
           Case tnDecimal
             GetVal(k1, ODp1, v1Decimal)
             GetVal(k2, ODp2, v2Decimal)
-            CompRtn = CompAD(Cols(ColNum).AscDsc, v1Decimal, v2Decimal)
+            CompRtn = CompAD(Cols(FldNum).AscDsc, v1Decimal, v2Decimal)
           Case tnDateTime
             GetVal(k1, ODp1, v1DateTime)
             GetVal(k2, ODp2, v2DateTime)
-            CompRtn = CompAD(Cols(ColNum).AscDsc, v1DateTime, v2DateTime)
+            CompRtn = CompAD(Cols(FldNum).AscDsc, v1DateTime, v2DateTime)
           Case tnBoolean
             GetVal(k1, ODp1, v1Boolean)
             GetVal(k2, ODp2, v2Boolean)
-            CompRtn = CompAD(Cols(ColNum).AscDsc, v1Boolean, v2Boolean)
+            CompRtn = CompAD(Cols(FldNum).AscDsc, v1Boolean, v2Boolean)
           Case tnString
             GetVal(k1, ODp1, v1Str, 0)
             GetVal(k2, ODp2, v2Str, 0)
-            CompRtn = CompAD(Cols(ColNum).AscDsc, v1Str, v2Str)
+            CompRtn = CompAD(Cols(FldNum).AscDsc, v1Str, v2Str)
           Case tnByteArray
             GetVal(k1, ODp1, v1ByteArray, 0)
             GetVal(k2, ODp2, v2ByteArray, 0)
-            CompRtn = CompBArrAD(Cols(ColNum).AscDsc, v1ByteArray, v2ByteArray)
+            CompRtn = CompBArrAD(Cols(FldNum).AscDsc, v1ByteArray, v2ByteArray)
         End Select
         ' The first column that differs decides the order. Later columns are only read on a tie.
         If CompRtn <> 0 Then

@@ -24,7 +24,7 @@ Partial Public Class ISAMFile
         Dim Msg As String
         Dim RBA As Int64
         Dim TmpInt As Integer
-        Dim colNum As Integer
+        Dim IndexNum As Integer
         Dim sbuff() As Byte
 
         InitStatus(False)
@@ -125,16 +125,16 @@ Partial Public Class ISAMFile
                             _HdrDyn.NumRecs = _HdrDyn.NumRecs + 1
 
                             ' _root and IndexDesc share the same bounds, one root per index, so
-                            ' colNum also names the index in messages.
-                            For colNum = 0 To ArrUBound(_root)
-                                Msg = AddNode(DataValue, colNum, RBA)
+                            ' IndexNum also names the index in messages.
+                            For IndexNum = 0 To ArrUBound(_root)
+                                Msg = AddNode(DataValue, IndexNum, RBA)
                                 If Msg <> "" Then
                                     _status.ErrNum = ISAMErrNum.MiscErr
                                     _status.MiscErr = True
-                                    _status.ErrStr = "Error setting index " & IndexDesc(colNum).Name & ":" & Msg
+                                    _status.ErrStr = "Error setting index " & IndexDesc(IndexNum).Name & ":" & Msg
                                     GoTo Done
                                 End If
-                            Next colNum
+                            Next IndexNum
 
                             Msg = FlushToDisk()
 

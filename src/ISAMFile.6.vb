@@ -85,7 +85,7 @@ Partial Public Class ISAMFile
     ''' </summary>
     Private Function AddDataRec(ByVal inBuff() As Byte, ByVal inLen As Integer) As Long
         Dim curDataRBA As Long
-        Dim nPrevDataHdr As DataHdrRec
+        Dim nNewDataHdr As DataHdrRec
         Dim nLastDataHdr As DataHdrRec
 
         'Get a Used/New DataRec
@@ -106,16 +106,16 @@ Partial Public Class ISAMFile
         End If
 
         'Create New Rec
-        nPrevDataHdr = New DataHdrRec(ArrUBound(IndexDesc))
+        nNewDataHdr = New DataHdrRec(ArrUBound(IndexDesc))
         ' LData is read here before it is reassigned below. The new record's PrevRBA is the old
         ' tail, or -1 when the file was empty.
-        nPrevDataHdr.PrevRBA = _HdrDyn.LData
-        nPrevDataHdr.NextRBA = -1       'End of Chain
+        nNewDataHdr.PrevRBA = _HdrDyn.LData
+        nNewDataHdr.NextRBA = -1       'End of Chain
         'Get new RRN
-        nPrevDataHdr.RRN = GetNextRRN()
-        _createDataRRN = nPrevDataHdr.RRN
+        nNewDataHdr.RRN = GetNextRRN()
+        _createDataRRN = nNewDataHdr.RRN
         'Write New Data Hdr
-        WriteDataHdr(curDataRBA, nPrevDataHdr)
+        WriteDataHdr(curDataRBA, nNewDataHdr)
 
         If _HdrStc.Encr = True Then EncrRec(inBuff, inLen)
         WriteDataData(curDataRBA, inBuff)
@@ -124,7 +124,7 @@ Partial Public Class ISAMFile
         _HdrDyn.LData = curDataRBA
 
         'Set 360 Page ( rrn, Seg, RBA)
-        PutRRNSegRBA(nPrevDataHdr.RRN, curDataRBA)
+        PutRRNSegRBA(nNewDataHdr.RRN, curDataRBA)
 
         ' FData, LData and LastRRN have only been changed in _HdrDyn at this point.
         Return curDataRBA
@@ -136,29 +136,29 @@ Partial Public Class ISAMFile
     ''' </summary>
     Private Sub DeleteDataRec(ByVal inRBA As Long)
         Dim nPrevDataHdr As DataHdrRec
+        Dim nDelDataHdr As DataHdrRec
         Dim nNextDataHdr As DataHdrRec
-        Dim nLastDataHdr As DataHdrRec
 
-        nNextDataHdr = ReadDataHdr(inRBA)
+        nDelDataHdr = ReadDataHdr(inRBA)
 
         ' A PrevRBA of -1 means the record is the head of the chain.
-        If nNextDataHdr.PrevRBA = -1 Then
+        If nDelDataHdr.PrevRBA = -1 Then
             'Deleted Rec was the 1st Rec,
-            _HdrDyn.FData = nNextDataHdr.NextRBA
+            _HdrDyn.FData = nDelDataHdr.NextRBA
         Else
-            nPrevDataHdr = ReadDataHdr(nNextDataHdr.PrevRBA)
-            nPrevDataHdr.NextRBA = nNextDataHdr.NextRBA
-            WriteDataHdr(nNextDataHdr.PrevRBA, nPrevDataHdr)
+            nPrevDataHdr = ReadDataHdr(nDelDataHdr.PrevRBA)
+            nPrevDataHdr.NextRBA = nDelDataHdr.NextRBA
+            WriteDataHdr(nDelDataHdr.PrevRBA, nPrevDataHdr)
         End If
 
         ' A NextRBA of -1 means the record is the tail of the chain.
-        If nNextDataHdr.NextRBA = -1 Then
+        If nDelDataHdr.NextRBA = -1 Then
             'Deleted DataRec was the last rec,
-            _HdrDyn.LData = nNextDataHdr.PrevRBA
+            _HdrDyn.LData = nDelDataHdr.PrevRBA
         Else
-            nLastDataHdr = ReadDataHdr(nNextDataHdr.NextRBA)
-            nLastDataHdr.PrevRBA = nNextDataHdr.PrevRBA
-            WriteDataHdr(nNextDataHdr.NextRBA, nLastDataHdr)
+            nNextDataHdr = ReadDataHdr(nDelDataHdr.NextRBA)
+            nNextDataHdr.PrevRBA = nDelDataHdr.PrevRBA
+            WriteDataHdr(nDelDataHdr.NextRBA, nNextDataHdr)
         End If
 
         'Add to DataFile to Used List
@@ -424,7 +424,7 @@ Partial Public Class ISAMFile
         Dim retVal As String
         Dim tKey As Object
         Dim rtnBool As Boolean
-        Dim tRRN As Long
+        Dim tRBA As Long
         Dim tEOF As Boolean
         Dim retPos As String
 
@@ -509,8 +509,8 @@ Partial Public Class ISAMFile
 
                             'Check for valid Last RRN
                             If (_lastRRN <> _nullRRN) And (_lastRRN <> _rrnBOF) And (_lastRRN <> _rrnEOF) Then
-                                tRRN = GetRRNSegRBA(_lastRRN)
-                                tKey = SeqToKey(inNP, tRRN, IndexNum)
+                                tRBA = GetRRNSegRBA(_lastRRN)
+                                tKey = SeqToKey(inNP, tRBA, IndexNum)
                                 If tKey Is Nothing Then
                                     'Position is lost
                                     _status.ErrNum = ISAMErrNum.PosLost
@@ -542,8 +542,8 @@ Partial Public Class ISAMFile
 
                             'Check for valid Last RRN
                             If (_lastRRN <> _nullRRN) And (_lastRRN <> _rrnBOF) And (_lastRRN <> _rrnEOF) Then
-                                tRRN = GetRRNSegRBA(_lastRRN)
-                                tKey = SeqToKey(inNP, tRRN, IndexNum)
+                                tRBA = GetRRNSegRBA(_lastRRN)
+                                tKey = SeqToKey(inNP, tRBA, IndexNum)
                                 If tKey Is Nothing Then
                                     'Position is lost
                                     _status.ErrNum = ISAMErrNum.PosLost
