@@ -195,7 +195,7 @@ Partial Public Class ISAMFile
         OutPB = 1
         For OutV = 1 To CInt(inV.Length / 2)
             tOutV = InStr(_hexDigits, UCase(Mid(inV, OutPB, 1))) - 1
-            tOutV *= _decimalLen
+            tOutV *= 16
             OutPB += 1
             tOutV += InStr(_hexDigits, UCase(Mid(inV, OutPB, 1))) - 1
 
@@ -222,7 +222,7 @@ Partial Public Class ISAMFile
             ' nibble.
             N1 = CInt(Int(inV(Ctr) / 16))
             RetStr &= Mid(_hexDigits, N1 + 1, 1)
-            N1 = inV(Ctr) - (N1 * _decimalLen)
+            N1 = inV(Ctr) - (N1 * 16)
             RetStr &= Mid(_hexDigits, N1 + 1, 1)
         Next
         Return RetStr

@@ -131,15 +131,15 @@ Partial Public Class ISAMFile
                         Case tnBoolean
                             W = chkBoxW
                             If W > MaxFldW Then W = MaxFldW
-                        Case tnByte : W = CalcWid(3, fldFont, MaxFldW)
+                        Case tnByte : W = CalcWid(byteW, fldFont, MaxFldW)
                         ' A byte array is given twice MaxLength characters, the same length its
                         ' text box gets below.
                         Case tnByteArray : W = CalcWid(_isamFile.DataColDesc(FC).MaxLength * 2, fldFont, MaxFldW)
                         Case tnDateTime : W = CalcWid(dateW, fldFont, MaxFldW)
-                        Case tnDecimal : W = CalcWid(12, fldFont, MaxFldW)
-                        Case tnInt16, tnShort : W = CalcWid(6, fldFont, MaxFldW)
-                        Case tnInt32, tnInteger : W = CalcWid(9, fldFont, MaxFldW)
-                        Case tnInt64, tnLong : W = CalcWid(12, fldFont, MaxFldW)
+                        Case tnDecimal : W = CalcWid(decW, fldFont, MaxFldW)
+                        Case tnInt16, tnShort : W = CalcWid(int16W, fldFont, MaxFldW)
+                        Case tnInt32, tnInteger : W = CalcWid(int32W, fldFont, MaxFldW)
+                        Case tnInt64, tnLong : W = CalcWid(int64W, fldFont, MaxFldW)
                         Case tnString : W = CalcWid(_isamFile.DataColDesc(FC).MaxLength, fldFont, MaxFldW)
                     End Select
                     If W > LrgFldW Then LrgFldW = W
@@ -182,7 +182,7 @@ Partial Public Class ISAMFile
                         ' String at run time.
                         If Not _datavalue(FC).GetType().Name = tnDBNull Then fldK(k).Checked = _datavalue(FC)
                     ElseIf wtn = tnByte Then
-                        BldTextBox(fldK(k), frmKey1, 3, 4, FldX, y1, MaxFldW, fldH, fldFont)
+                        BldTextBox(fldK(k), frmKey1, byteW, byteML, FldX, y1, MaxFldW, fldH, fldFont)
                         If Not _datavalue(FC).GetType().Name = tnDBNull Then fldK(k).Text = _datavalue(FC)
                     ElseIf wtn = tnByteArray Then
                         L = _isamFile.DataColDesc(FC).MaxLength * 2
@@ -194,16 +194,16 @@ Partial Public Class ISAMFile
                         BldTextBox(fldK(k), frmKey1, dateW, dateML, FldX, y1, MaxFldW, fldH, fldFont)
                         If Not _datavalue(FC).GetType().Name = tnDBNull Then fldK(k).Text = _datavalue(FC).ToString()
                     ElseIf wtn = tnDecimal Then
-                        BldTextBox(fldK(k), frmKey1, 12, decML, FldX, y1, MaxFldW, fldH, fldFont)
+                        BldTextBox(fldK(k), frmKey1, decW, decML, FldX, y1, MaxFldW, fldH, fldFont)
                         If Not _datavalue(FC).GetType().Name = tnDBNull Then fldK(k).Text = _datavalue(FC)
                     ElseIf wtn = tnInt16 OrElse wtn = tnShort Then
-                        BldTextBox(fldK(k), frmKey1, 6, 6, FldX, y1, MaxFldW, fldH, fldFont)
+                        BldTextBox(fldK(k), frmKey1, int16W, int16ML, FldX, y1, MaxFldW, fldH, fldFont)
                         If Not _datavalue(FC).GetType().Name = tnDBNull Then fldK(k).Text = _datavalue(FC)
                     ElseIf wtn = tnInt32 OrElse wtn = tnInteger Then
-                        BldTextBox(fldK(k), frmKey1, 9, 9, FldX, y1, MaxFldW, fldH, fldFont)
+                        BldTextBox(fldK(k), frmKey1, int32W, int32ML, FldX, y1, MaxFldW, fldH, fldFont)
                         If Not _datavalue(FC).GetType().Name = tnDBNull Then fldK(k).Text = _datavalue(FC)
                     ElseIf wtn = tnInt64 OrElse wtn = tnLong Then
-                        BldTextBox(fldK(k), frmKey1, 12, 12, FldX, y1, MaxFldW, fldH, fldFont)
+                        BldTextBox(fldK(k), frmKey1, int64W, int64ML, FldX, y1, MaxFldW, fldH, fldFont)
                         If Not _datavalue(FC).GetType().Name = tnDBNull Then fldK(k).Text = _datavalue(FC)
                     ElseIf wtn = tnString Then
                         L = _isamFile.DataColDesc(FC).MaxLength

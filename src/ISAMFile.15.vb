@@ -139,7 +139,7 @@ Partial Public Class ISAMFile
                         fldW = fButtonWid  'fldw is width of field
                         If fldW > fMaxFldWid Then fldW = fMaxFldWid
                     Case tnByte
-                        fldW = CalcWid(3, ctlFontW, fMaxFldWid) 'range 0-255 = 3 digits
+                        fldW = CalcWid(byteW, ctlFontW, fMaxFldWid) 'range 0-255 = 3 digits
                     Case tnByteArray
                         ' Two hex digits per byte, so MaxLength 16 is measured as 32 characters.
                         fldW = CalcWid(Me._isamfile.DataColDesc(i).MaxLength * 2, ctlFontW, fMaxFldWid)  'two hex digits per byte
@@ -151,17 +151,17 @@ Partial Public Class ISAMFile
                     Case tnDateTime
                         fldW = CalcWid(dateW, ctlFontW, fMaxFldWid)
                     Case tnDecimal
-                        fldW = CalcWid(12, ctlFontW, fMaxFldWid) 'default length for now.
+                        fldW = CalcWid(decW, ctlFontW, fMaxFldWid) 'default length for now.
                     Case tnInt16, tnShort
-                        fldW = CalcWid(6, ctlFontW, fMaxFldWid) 'range = 65535 = 5 digits
+                        fldW = CalcWid(int16W, ctlFontW, fMaxFldWid) 'range = 65535 = 5 digits
                     Case tnInt32, tnInteger
-                        fldW = CalcWid(9, ctlFontW, fMaxFldWid) 'range = 2147483647 = ten digits
+                        fldW = CalcWid(int32W, ctlFontW, fMaxFldWid) 'range = 2147483647 = ten digits
                         'Note: 999999999 is the widest 9-digit number.
                     Case tnInt64, tnLong 'either could be trapped by tnInt64, but they are separate 
                         'cases to assist future UDTs
                         'range = +/-9,223,372,036,854,775,807 = 19 digits
                         'Deal with 12 digits for now
-                        fldW = CalcWid(12, ctlFontW, fMaxFldWid)
+                        fldW = CalcWid(int64W, ctlFontW, fMaxFldWid)
                     Case tnString
                         fldW = CalcWid(Me._isamfile.DataColDesc(i).MaxLength, ctlFontW, fMaxFldWid)  'default length for now.
                         If fldW >= fMaxFldWid Then
@@ -201,7 +201,7 @@ Partial Public Class ISAMFile
                     Case tnBoolean
                         BldCheckBox(fldD(i), 3, fldLft, yY, ctlHt)
                     Case tnByte
-                        BldTextBox(fldD(i), frmData1, 3, 4, fldLft, yY, fMaxFldWid, ctlHt, ctlFontW)
+                        BldTextBox(fldD(i), frmData1, byteW, byteML, fldLft, yY, fMaxFldWid, ctlHt, ctlFontW)
                     Case tnByteArray
                         fldBtnWid = Me._isamfile.DataColDesc(i).MaxLength * 2
                         BldTextBox(fldD(i), frmData1, fldBtnWid, fldBtnWid, fldLft, yY, fMaxFldWid, ctlHt, ctlFontW)
@@ -213,13 +213,13 @@ Partial Public Class ISAMFile
                     Case tnDateTime
                         BldTextBox(fldD(i), frmData1, dateW, dateML, fldLft, yY, fMaxFldWid, ctlHt, ctlFontW)
                     Case tnDecimal
-                        BldTextBox(fldD(i), frmData1, 12, decML, fldLft, yY, fMaxFldWid, ctlHt, ctlFontW)
+                        BldTextBox(fldD(i), frmData1, decW, decML, fldLft, yY, fMaxFldWid, ctlHt, ctlFontW)
                     Case tnInt16, tnShort
-                        BldTextBox(fldD(i), frmData1, 6, 6, fldLft, yY, fMaxFldWid, ctlHt, ctlFontW)
+                        BldTextBox(fldD(i), frmData1, int16W, int16ML, fldLft, yY, fMaxFldWid, ctlHt, ctlFontW)
                     Case tnInt32, tnInteger
-                        BldTextBox(fldD(i), frmData1, 9, 9, fldLft, yY, fMaxFldWid, ctlHt, ctlFontW)
+                        BldTextBox(fldD(i), frmData1, int32W, int32ML, fldLft, yY, fMaxFldWid, ctlHt, ctlFontW)
                     Case tnInt64, tnLong
-                        BldTextBox(fldD(i), frmData1, 12, 12, fldLft, yY, fMaxFldWid, ctlHt, ctlFontW)
+                        BldTextBox(fldD(i), frmData1, int64W, int64ML, fldLft, yY, fMaxFldWid, ctlHt, ctlFontW)
                     Case tnString
                         fldBtnWid = Me._isamfile.DataColDesc(i).MaxLength
                         BldTextBox(fldD(i), frmData1, fldBtnWid, fldBtnWid, fldLft, yY, fMaxFldWid, ctlHt, ctlFontW)

@@ -222,7 +222,7 @@ Partial Public Class ISAMFile
             Const vertSpacer As Integer = 2       'pixels between lines of text
             Const maxTextWidth As Integer = 800   'largest width of text box
             Const txtMaxWidth As Integer = 500    'width of text boxes
-            Const holdDecLen As Integer = 12      'size of decimal (for width calc)
+            Const holdDecLen As Integer = decW      'size of decimal (for width calc)
             Dim holdDateLen As Integer = dateW    'Size of date field (for date calc)
             Const ctlLeft As Integer = 300        'left margins of controls
             Dim formIdealSuggestedHeight As Integer = 400 'Form "width from"
@@ -318,21 +318,21 @@ Partial Public Class ISAMFile
                 'calc column width of data values based on font and constant strings above
                 Select Case _isamfile.DataColDesc(idx).DataTypeName
                     Case tnBoolean : iTxtW = CalcWid(5, fontTxt, maxTextWidth)
-                    Case tnByte : iTxtW = CalcWid(3, fontTxt, maxTextWidth)
+                    Case tnByte : iTxtW = CalcWid(byteW, fontTxt, maxTextWidth)
                     Case tnByteArray : iTxtW = CalcWid(32, fontTxt, maxTextWidth)
                     Case tnDateTime : iTxtW = CalcWid(holdDateLen, fontTxt, maxTextWidth)
                     Case tnDecimal : iTxtW = CalcWid(holdDecLen, fontTxt, maxTextWidth)
                         align = HorizontalAlignment.Right
                     Case _
-                    tnInt16, tnShort : iTxtW = CalcWid(6, fontTxt, maxTextWidth)
+                    tnInt16, tnShort : iTxtW = CalcWid(int16W, fontTxt, maxTextWidth)
                         align = HorizontalAlignment.Right
                     Case _
-                    tnInt32, tnInteger : iTxtW = CalcWid(9, fontTxt, maxTextWidth)
+                    tnInt32, tnInteger : iTxtW = CalcWid(int32W, fontTxt, maxTextWidth)
                         align = HorizontalAlignment.Right
                     Case _
-                    tnInt64, tnLong : iTxtW = CalcWid(12, fontTxt, maxTextWidth)
+                    tnInt64, tnLong : iTxtW = CalcWid(int64W, fontTxt, maxTextWidth)
                         align = HorizontalAlignment.Right
-                    Case tnString : iTxtW = CalcWid(_decimalLen, fontTxt, maxTextWidth)
+                    Case tnString : iTxtW = CalcWid(16, fontTxt, maxTextWidth)
                 End Select
                 'Select width based on data or label width
                 iTxtW = CInt(iTxtW * 0.6)           'calc average characters
@@ -449,7 +449,7 @@ Partial Public Class ISAMFile
         ' Summary:
         '     Event (Right-Mouse-Up) to set the contect menu items for LV1 Edit or Delete
         Private Sub LV1_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles LV1.MouseUp
-            Dim pos As New System.Drawing.Point(150, _decimalLen) 'Where the menu shows on LV1
+            Dim pos As New System.Drawing.Point(150, 16) 'Where the menu shows on LV1
 
             Dim rowIdxs As ListView.SelectedIndexCollection = LV1.SelectedIndices
             Dim rowIdx As Integer     'Selected row Index
@@ -461,7 +461,7 @@ Partial Public Class ISAMFile
                 Case Windows.Forms.MouseButtons.Right      'if right click
                     If Not (rowIdx < 0) Then       'if on row
                         ' The menu is placed under the selected row rather than at the mouse.
-                        pos.Y = LV1.SelectedItems(0).Bounds.Y + _decimalLen 'move Under row
+                        pos.Y = LV1.SelectedItems(0).Bounds.Y + 16 'move Under row
                         cxmLV1.MenuItems(0).Enabled = True     '"&Edit"
                         cxmLV1.MenuItems(1).Enabled = True     '"&Delete"
                     End If

@@ -30,7 +30,7 @@ Partial Public Class ISAMFile
         Private MrgR As Integer = 20
         Private MrgLn As Integer = 2
         Private MrgCln As Integer = 10
-        Private MrgBtn As Integer = dateW
+        Private MrgBtn As Integer = 15
         Private MrgBtnV As Integer = 5
         Private chkBoxW As Integer = 70
         Private chkBoxH As Integer = 17
