@@ -41,7 +41,7 @@ Partial Public Class ISAMFile
             ResetBuff()
 
             'See if past Other Header info
-            If _fs.Length < CInt(_HdrDynOffset + 4) Then Return "File is too short."
+            If _fs.Length < _HdrDynOffset + 4 Then Return "File is too short."
             _fs.Seek(_HdrDynOffset, SeekOrigin.Begin)
 
             'Read the dynamic part of the header

@@ -261,7 +261,6 @@ UnlockExit:
 
     Protected Sub InitStatus(Optional ByVal OKStat As Boolean = False)
         _status.OK = OKStat
-        _status.PosLost = False
         _status.DupKey = False
         _status.EOF = False
         _status.MiscErr = False

@@ -554,45 +554,29 @@ Done:
 
     Public Sub GetNextKey(ByRef DataValue As DataRow, Optional ByVal RecLock As ISAMRecLock = ISAMRecLock.Open)
 
-        Dim ColIdx As Integer
-
-        ColIdx = _OindexNum
-        GetNPKey(DataValue, "N", ColIdx, RecLock)
+        GetNPKey(DataValue, "N", _OindexNum, RecLock)
 
     End Sub
 
     Public Sub GetPrevKey(ByRef DataValue As DataRow, Optional ByVal RecLock As ISAMRecLock = ISAMRecLock.Open)
 
-        Dim ColIdx As Integer
-
-        ColIdx = _OindexNum
-        GetNPKey(DataValue, "P", ColIdx, RecLock)
+        GetNPKey(DataValue, "P", _OindexNum, RecLock)
 
     End Sub
 
     Public Sub GetFirstKey(ByRef DataValue As DataRow, Optional ByVal RecLock As ISAMRecLock = ISAMRecLock.Open)
 
-        Dim ColIdx As Integer
-
-        ColIdx = _OindexNum
-        GetNPKey(DataValue, "F", ColIdx, RecLock)
+        GetNPKey(DataValue, "F", _OindexNum, RecLock)
 
     End Sub
 
     Public Sub GetLastKey(ByRef DataValue As DataRow, Optional ByVal RecLock As ISAMRecLock = ISAMRecLock.Open)
 
-        Dim ColIdx As Integer
-
-        ColIdx = _OindexNum
-        GetNPKey(DataValue, "L", ColIdx, RecLock)
+        GetNPKey(DataValue, "L", _OindexNum, RecLock)
 
     End Sub
 
     Public Sub GetNextSeq(ByRef DataValue As DataRow, Optional ByVal RecLock As ISAMRecLock = ISAMRecLock.Open)
-
-        Dim ColIdx As Integer
-
-        ColIdx = _OindexNum
 
         ' The Std edition refuses the stored-order and RRN reads before any file state is
         ' touched.
@@ -604,15 +588,11 @@ Done:
             Exit Sub
         End If
 
-        GetNPSeq(DataValue, "N", ColIdx, RecLock)
+        GetNPSeq(DataValue, "N", _OindexNum, RecLock)
 
     End Sub
 
     Public Sub GetPrevSeq(ByRef DataValue As DataRow, Optional ByVal RecLock As ISAMRecLock = ISAMRecLock.Open)
-
-        Dim ColIdx As Integer
-
-        ColIdx = _OindexNum
 
         If Me.ISAMEdition = QUAVABEXEdition.Std Then
             InitStatus(False)
@@ -622,15 +602,11 @@ Done:
             Exit Sub
         End If
 
-        GetNPSeq(DataValue, "P", ColIdx, RecLock)
+        GetNPSeq(DataValue, "P", _OindexNum, RecLock)
 
     End Sub
 
     Public Sub GetFirstSeq(ByRef DataValue As DataRow, Optional ByVal RecLock As ISAMRecLock = ISAMRecLock.Open)
-
-        Dim ColIdx As Integer
-
-        ColIdx = _OindexNum
 
         If Me.ISAMEdition = QUAVABEXEdition.Std Then
             InitStatus(False)
@@ -640,15 +616,11 @@ Done:
             Exit Sub
         End If
 
-        GetFLRSeq(DataValue, "F", ColIdx, RecLock, -1)
+        GetFLRSeq(DataValue, "F", _OindexNum, RecLock, -1)
 
     End Sub
 
     Public Sub GetLastSeq(ByRef DataValue As DataRow, Optional ByVal RecLock As ISAMRecLock = ISAMRecLock.Open)
-
-        Dim ColIdx As Integer
-
-        ColIdx = _OindexNum
 
         If Me.ISAMEdition = QUAVABEXEdition.Std Then
             InitStatus(False)
@@ -658,15 +630,11 @@ Done:
             Exit Sub
         End If
 
-        GetFLRSeq(DataValue, "L", ColIdx, RecLock, -1)
+        GetFLRSeq(DataValue, "L", _OindexNum, RecLock, -1)
 
     End Sub
 
     Public Sub GetRRN(ByVal RRN As Int64, ByRef DataValue As DataRow, Optional ByVal RecLock As ISAMRecLock = ISAMRecLock.Open)
-
-        Dim ColIdx As Integer
-
-        ColIdx = _OindexNum
 
         If Me.ISAMEdition = QUAVABEXEdition.Std Then
             InitStatus(False)
@@ -677,7 +645,7 @@ Done:
         End If
 
         ' Only GetRRN passes a real RRN to GetFLRSeq; the First and Last calls pass -1.
-        GetFLRSeq(DataValue, "R", ColIdx, RecLock, RRN)
+        GetFLRSeq(DataValue, "R", _OindexNum, RecLock, RRN)
 
     End Sub
 
