@@ -335,7 +335,7 @@ Partial Public Class ISAMFile
   ''' </summary>
   Private Function CheckDupKeys(ByVal DataValue As DataRow, ByVal HoldValue As DataRow) As Integer()
     Dim RetIdxNums() As Integer
-    Dim bStrtNd As ISAMNode
+    Dim lastNd As ISAMNode
     Dim bKeyBuff, bHldKeyBuff As Byte()
     Dim byTKey, byHKey As ISAMKey
     Dim CurNd As ISAMNode
@@ -375,12 +375,12 @@ Partial Public Class ISAMFile
           End If
         End If
 
-        bStrtNd = _root(Cnt)
+        lastNd = _root(Cnt)
         CurNd = _root(Cnt)
         ' This is a binary search down the tree until the key is found or a sentinel is reached.
-        ' bStrtNd holds the last real node visited, and that node is the one tested afterwards.
-        Do While bStrtNd.KeyValue <> byTKey AndAlso Not (CurNd.Sentinial)
-          bStrtNd = CurNd
+        ' lastNd holds the last real node visited, and that node is the one tested afterwards.
+        Do While lastNd.KeyValue <> byTKey AndAlso Not (CurNd.Sentinial)
+          lastNd = CurNd
           If CurNd.KeyValue < byTKey Then
             CurNd = CurNd.Right
           Else
@@ -388,7 +388,7 @@ Partial Public Class ISAMFile
           End If
         Loop
 
-        If bStrtNd.KeyValue = byTKey Then
+        If lastNd.KeyValue = byTKey Then
           AddInt32(RetIdxNums, Cnt)
         End If
       End If

@@ -308,7 +308,7 @@ skipright:
         Dim newbuff() As Byte
         Dim KeyStart As Long
         Dim NewKeyVal As ISAMKey
-        Dim tmpRoot As ISAMNode
+        Dim parentNode As ISAMNode
         Dim Y As ISAMNode
         Dim X As ISAMNode
 
@@ -334,24 +334,24 @@ skipright:
         End If
 
         NewKeyVal = New ISAMKey(Me, IndexNum, newbuff, KeyStart)
-        tmpRoot = Me._root(IndexNum)
+        parentNode = Me._root(IndexNum)
         Y = Me._root(IndexNum)
-        ' The walk stops on an equal key or when Y reaches a sentinel; tmpRoot is left as the node
+        ' The walk stops on an equal key or when Y reaches a sentinel; parentNode is left as the node
         ' the new key is hung under.
-        Do While tmpRoot.KeyValue <> NewKeyVal AndAlso Not Y.Sentinial
-            tmpRoot = Y
+        Do While parentNode.KeyValue <> NewKeyVal AndAlso Not Y.Sentinial
+            parentNode = Y
             If Y.KeyValue < NewKeyVal Then
                 Y = Y.Right
             Else
                 Y = Y.Left
             End If
         Loop
-        X = Me.CreateNode(IndexNum, newbuff, KeyStart, dRBA, tmpRoot)
+        X = Me.CreateNode(IndexNum, newbuff, KeyStart, dRBA, parentNode)
 
-        If tmpRoot.KeyValue < NewKeyVal Then
-            tmpRoot.Right = X
+        If parentNode.KeyValue < NewKeyVal Then
+            parentNode.Right = X
         Else
-            tmpRoot.Left = X
+            parentNode.Left = X
         End If
         Me.InsertCase1(X, IndexNum)
         Return ("")
