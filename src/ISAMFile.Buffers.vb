@@ -709,8 +709,8 @@ PrepExit:
             .RRN(i) = -1
          Next
 
-         ' New nodes start red (1). TDRRN prints 0 as Black, and the root is forced to 0.
-         .Color = 1
+         ' New nodes start red. TDRRN prints _black as Black, and the root is forced to _black.
+         .Color = _red
       End With
 
       'the new node goes at the end of the file
@@ -731,7 +731,7 @@ PrepExit:
          ' the dynamic header.
          If tParRBA = -1 Then
             SetRRNRoot(newnoderec)
-            _rrnSegRoot.Color = 0
+            _rrnSegRoot.Color = _black
             Return newnoderec
          End If
 
@@ -870,7 +870,7 @@ PrepExit:
       If n.Parent IsNot Nothing Then
          tParent = CStr(n.Parent.RBA)
       End If
-      If n.Color = 0 Then
+      If n.Color = _black Then
          tColor = "Black"
       Else
          tColor = "Red"
