@@ -434,10 +434,9 @@ Partial Public Class ISAMFile
             ' or changing.
             Me.frmData1.Text = "Edit File Data - " & Mode
 
-            Dim j, j9 As Int32
+            Dim j As Int32
             ' fldD is indexed by column number, with one slot for each entry in DataColDesc.
-            j9 = Me._isamfile.DataColDesc.Length
-            For j = 0 To j9 - 1
+            For j = 0 To Me._isamfile.DataColDesc.Length - 1
                 ' A slot holding DBNull has no control for its column and is skipped.
                 If Me.fldD(j).GetType.Name = tnDBNull Then
                     Continue For
